@@ -1,0 +1,163 @@
+using System;
+using System.Windows.Forms;
+using System.Text;
+using System.Data.SqlClient;
+using Microsoft.Win32;
+using Microsoft.SqlServer;
+using Microsoft.Deployment.WindowsInstaller;
+
+namespace MovNextSetupCustomAction1
+{
+    public class CustomActions
+    {
+        [CustomAction]
+        public static ActionResult PopulateSqlServerCombo(Session session)
+        {
+            session.Log("Begin PopulateSqlServerCombo");
+
+            string sql_server = "";
+            // The list for PopulateComboBox starts with the target property name and two numeric
+            // fields separated by '#'. Each entry is appended after '|'. With MSSQLSERVER and
+            // SQLEXPRESS installed this gives "SQLSERVER_PROP#10#10|(local)|(local)\SQLEXPRESS".
+            string prop_value_exp = string.Format("{0}{1}{2}{3}{4}", "SQLSERVER_PROP", "#", 10, "#", 10);
+            RegistryKey localMachine64View;
+            RegistryKey key;
+            string[] valueNames = null;
+
+            // A missing key or a value that is not a string array leaves valueNames null, which
+            // leads to the manual-entry message.
+            try
+            {
+                // The 64-bit view is opened explicitly so that a 32-bit installer process still
+                // reads the native registry.
+                localMachine64View = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64);
+                key = localMachine64View.OpenSubKey(@"SOFTWARE\Microsoft\Microsoft SQL Server");
+                valueNames = (string[])key.GetValue("InstalledInstances");
+            }
+            catch (Exception) { }
+
+            int count = -1;
+            if (valueNames != null && valueNames.Length > 0)
+            {
+                foreach (string valueName in valueNames)
+                {
+                    count++;
+                    // The default instance is addressed by the server name alone; named instances
+                    // need server\instance.
+                    if (valueName == "MSSQLSERVER")
+                        sql_server = "(local)";
+                    else
+                        sql_server = string.Format(@"{0}\{1}", "(local)", valueName);
+
+                    prop_value_exp += "|" + sql_server;
+                    // Only the first instance found is preselected in SQLSERVER_PROP.
+                    if (count == 0)
+                    {
+                        session["SQLSERVER_PROP"] = sql_server;
+                    }
+
+                }
+                session["AI_COMBOBOX_DATA"] = prop_value_exp;
+                session.DoAction("PopulateComboBox");
+            }
+            else
+            {
+                MessageBox.Show(string.Format("Unable to detect local SQL Server instance!{0}Please insert it manually.", Environment.NewLine),
+                                    "ATTENTION",
+                                    MessageBoxButtons.OK);
+            }
+
+            session.Log("End PopulateSqlServerCombo");
+            return ActionResult.Success;
+        }
+
+        [CustomAction]
+        public static ActionResult CheckSqlServerInformation(Session session)
+        {
+            session.Log("Begin CheckSqlServerInformation");
+
+            string server_name = session["SQLSERVER_PROP"];
+            string connection_type = session["SQLEXIST_CONTYPE"];
+            string username = session["USERNAME_PROP"];
+            string password = session["PASSWORD_PROP"];
+            string conn_str;
+            string version = "";
+            bool create_perm_stat = false;
+            int create_perm_value = 0;
+
+            SqlConnectionStringBuilder conn_builder = new SqlConnectionStringBuilder();
+            conn_builder.DataSource = server_name ?? "";
+            if (connection_type == "TrustedConnection")
+                conn_builder.IntegratedSecurity = true;
+            else
+            {
+                conn_builder.UserID = username ?? "";
+                conn_builder.Password = password ?? "";
+            }
+            conn_str = conn_builder.ConnectionString;
+
+            SqlConnection conn = new SqlConnection(conn_str);
+            try
+            {
+                conn.Open();
+            }
+            catch (Exception e1) { session.Log(e1.ToString()); }
+
+            SqlCommand cmd = new SqlCommand("SELECT @@VERSION", conn);
+            SqlDataReader reader = cmd.ExecuteReader();
+            if (reader.Read())
+            {
+                version = reader.GetString(0);
+            }
+            else version = "";
+            reader.Close();
+
+            // A culture-sensitive string comparison of the @@VERSION text. "Microsoft SQL Server
+            // 2000 ..." and an empty version both sort before the prefix and are rejected.
+            if (String.Compare(version, "Microsoft SQL Server 2005") < 0)
+            {
+                MessageBox.Show(string.Format("The selected SQL Server instance version is incorrect!{0}Minimum version required is Microsoft SQL Server 2005", Environment.NewLine), "ATTENTION", MessageBoxButtons.OK);
+                create_perm_value = 0;
+                create_perm_stat = false;
+            }
+            else create_perm_stat = true;
+
+            if (create_perm_stat)
+            {
+                cmd.CommandText = "SELECT HAS_PERMS_BY_NAME('', '', 'CREATE ANY DATABASE')";
+                reader = cmd.ExecuteReader();
+                // create_perm_value stays 0 when no row is returned.
+                if (reader.Read())
+                {
+                    create_perm_value = reader.GetInt32(0);
+                }
+                reader.Close();
+
+                if (create_perm_value == 0)
+                {
+                    MessageBox.Show(string.Format("The current user not have permission to create a new database!{0}Please insert different account", Environment.NewLine), 
+                                    "ATTENTION", 
+                                    MessageBoxButtons.OK );
+                }
+            }
+
+            try
+            {
+                conn.Close();
+            }
+            catch (Exception e2) { session.Log(e2.ToString()); }
+
+            // This is "1" only when the version check passed and HAS_PERMS_BY_NAME granted the
+            // permission.
+            session["SQL_INFORMATION"] = create_perm_value.ToString();
+
+            session.Log("End CheckSqlServerInformation");
+            // Success is returned whatever the outcome, so the result reaches later steps only
+            // through SQL_INFORMATION.
+            return ActionResult.Success;
+        }
+
+    }
+
+
+}
