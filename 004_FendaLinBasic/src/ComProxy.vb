@@ -27,7 +27,7 @@ Public Class ComProxy
     ''' <returns>プロキシ</returns>
     Public Shared Function CreateProxy(ByVal factory As NetFactory, ByVal punk As IntPtr, ByVal type As Type, ByVal vt As Integer) As Object
         ' MethodInfoを取得する
-        Static GenericInfo As MethodInfo = GetType(DispatchProxy).GetMethod("Create")
+        Static GenericInfo As MethodInfo = GetType(DispatchProxy).GetMethod("Create", 2, Type.EmptyTypes)
 
         ' プロキシを作る
         Dim proxy As ComProxy = Nothing

@@ -113,7 +113,7 @@ Public Class NetBox
 
         Return value_
     End Function
-    Public Sub SetValue(ByVal value As Object)
+    Public Sub SetValue(ByVal value As Object) Implements INetBox.SetValue
         Me.value_ = value
     End Sub
 
@@ -586,7 +586,7 @@ Public Class NetBox
         Return box
     End Function
 
-    Public Function IsDynamic() As Boolean
+    Public Function IsDynamic() As Boolean Implements INetBox.IsDynamic
         Return Me.value_ IsNot Nothing AndAlso TypeOf value_ Is System.Dynamic.IDynamicMetaObjectProvider
     End Function
 
@@ -804,8 +804,8 @@ Public Class NetBox
             If (tsk.Exception Is Nothing) Then
                 e = New Exception("Task did Not run To completion.")
             ElseIf (tsk.Exception.InnerExceptions.Count = 1) Then
-                'gives a better error message, with the operation that caused it in the description.
-                e = tsk.Exception.InnerException.InnerException
+                'the single fault itself gives a better error message than the AggregateException around it.
+                e = tsk.Exception.InnerException
             Else
                 e = tsk.Exception
             End If

@@ -287,7 +287,7 @@ Public Class NetContext
 			Dim i As Integer = name.IndexOf("`"c)
 			If i = -1 Then
 				i = name.IndexOf("."c)
-				If i <> 0 Then
+				If i <> -1 Then
 					name = name.Substring(i + 1)
 				End If
 			End If
@@ -1276,7 +1276,7 @@ Public Class NetContext
 		If t IsNot Nothing Then Return t
 
 		If Prefix = "FendaLin.Basic._Debug" OrElse Prefix.StartsWith("FendaLin.Basic._TypeProxy") Then
-			Return thisassembly_.GetType(Prefix)
+			Return Type.GetType(Prefix)
 		End If
 
 		Dim ix As Integer = -1
@@ -1325,10 +1325,10 @@ Public Class NetContext
 					If j = 0 Then Exit Sub
 					Dim p As Integer = InStr(i, prefix, "=")
 					If p = 0 OrElse p > j Then Exit Sub
-					' "$FendaLin(" is 9 characters long. The proxy type name is the text between it
+					' "$FendaLin(" is 10 characters long. The proxy type name is the text between it
 					' and "=". The whole marker, up to ")", is replaced by that proxy's assembly
 					' qualified name, or by Object's when no proxy is found.
-					Dim typename As String = Mid(prefix, i + 9, p - i - 9)
+					Dim typename As String = Mid(prefix, i + 10, p - i - 10)
 					Dim t As Type = factory_.GetProxyType(typename, lookup, proxyindex)
 					' The loop restarts from the first remaining marker, because the replacement
 					' changes the string length.
@@ -1373,13 +1373,7 @@ Public Class NetContext
 		asmbs.Add(GetType(System.IO.File).Assembly)
 		asmbs.Add(GetType(System.Text.RegularExpressions.Regex).Assembly)
 		asmbs.Add(GetType(System.Xml.XmlAttribute).Assembly)
-		If UseWPF Then
-			asmbs.Add(GetType(System.Windows.Point).Assembly)
-			asmbs.Add(GetType(System.Windows.Window).Assembly)
-			asmbs.Add(GetType(System.Windows.Input.CommandBinding).Assembly)
-			asmbs.Add(GetType(System.Xaml.XamlException).Assembly)
-			asmbs.Add(GetType(System.Windows.Forms.Integration.ElementHost).Assembly)
-		End If
+		If UseWPF Then AddWpfAssemblies(asmbs)
 		For Each asmb As System.Reflection.Assembly In asmbs
 			' System assemblies already present are skipped. syscount_ is then reset to the whole
 			' list 0, so every entry present counts as a system reference.
@@ -1389,6 +1383,19 @@ Public Class NetContext
 			End If
 		Next
 		syscount_ = references_(0).Count
+	End Sub
+
+	''' <summary>
+	''' The JIT resolves every type a method names when it compiles it, so WPF's types stand apart here
+	''' and are resolved only when UseWPF asks for them.
+	''' </summary>
+	<MethodImpl(MethodImplOptions.NoInlining)>
+	Private Shared Sub AddWpfAssemblies(ByVal asmbs As List(Of Assembly))
+		asmbs.Add(GetType(System.Windows.Point).Assembly)
+		asmbs.Add(GetType(System.Windows.Window).Assembly)
+		asmbs.Add(GetType(System.Windows.Input.CommandBinding).Assembly)
+		asmbs.Add(GetType(System.Xaml.XamlException).Assembly)
+		asmbs.Add(GetType(System.Windows.Forms.Integration.ElementHost).Assembly)
 	End Sub
 
 	Public Sub AttachParent(ByVal ParentContext As INetContext) Implements INetContext.AttachParent
@@ -1508,7 +1515,7 @@ Public Class NetContext
 		If CBool(Flags And 32768) Then
 			importdefs = New _ImportDefs("", True)
 		Else
-			importdefs = AllImportDefs(True)
+			importdefs = Me.AllImportDefs(True)
 		End If
 
 		Dim namenets As Boolean = False
@@ -1742,7 +1749,7 @@ default_:
 			importdefs = New _ImportDefs(importdefs, Prefix)
 			Prefix = ""
 		End If
-		Dim allimportdefs As _ImportDefs = If(CBool(Flags And 32768), New _ImportDefs("", True), AllImportDefs(True))
+		Dim allimportdefs As _ImportDefs = If(CBool(Flags And 32768), New _ImportDefs("", True), Me.AllImportDefs(True))
 		' Parents add into the same dictionary, so the list covers the whole context chain. A
 		' non-Nothing result comes only from the description mode and ends the walk at once.
 		Dim result As String = BuildNetNames(Flags, Prefix, importdefs.Imps, allimportdefs, dict)
@@ -1948,9 +1955,9 @@ default_:
 		Dim shortnames As New SortedSet(Of String)
 		Dim i As Integer = 0
 		For Each r As _Reference In references_(0)
-			' Stops after index syscount_. Entries added later through User = 0 without Sys are
+			' Stops at index syscount_. Entries added later through User = 0 without Sys are
 			' not listed.
-			If i > syscount_ Then Exit For
+			If i >= syscount_ Then Exit For
 			If r.Valid Then
 				shortnames.Add(r.Reference)
 			End If

@@ -487,7 +487,7 @@ Public Class NetFactory
 
   ''' <summary>
   ''' Reflection-level filters run before the policy. Non-public and special-name members are always
-  ''' refused. A property passes if either accessor is public.
+  ''' refused, except op_* operator methods. A property passes if either accessor is public.
   ''' </summary>
   Friend Function IsMemberAllowed(ByVal type As Type, ByVal memberinfo As MemberInfo) As Boolean
     Select Case memberinfo.MemberType
@@ -497,7 +497,7 @@ Public Class NetFactory
         End If
       Case MemberTypes.Method
         Dim minfo = DirectCast(memberinfo, MethodInfo)
-        If Not minfo.IsPublic OrElse minfo.IsSpecialName Then
+        If Not minfo.IsPublic OrElse (minfo.IsSpecialName AndAlso Not minfo.Name.StartsWith("op_")) Then
           Return False
         End If
       Case MemberTypes.Field
@@ -700,8 +700,8 @@ Public Class NetFactory
 
       If isasync Then
         For Each info In t.GetMethods(bf)
-          mi = info
-          If String.Compare(mi.Name, MemberName, True) = 0 AndAlso NetType.Invokable(mi, InvokeKind, extension) Then
+          If String.Compare(info.Name, MemberName, True) = 0 AndAlso NetType.Invokable(info, InvokeKind, extension) Then
+            mi = info
             Exit For
           End If
         Next
@@ -1036,6 +1036,18 @@ Public Class NetFactory
       End If
     End If
     Return Nothing
+  End Function
+
+  ''' <summary>
+  ''' A ComProxy implementing nettype's interface that forwards each call to the script object
+  ''' behind punk, with nettype's VT in the member names; Nothing for no nettype.
+  ''' </summary>
+  Private Function ModuleCast_(ByVal punk As IntPtr, ByVal nettype As NetType) As Object
+    If nettype Is Nothing Then
+      Return Nothing
+    End If
+    Dim t = CType(nettype.BoxedType().GetValueRaw(), Type)
+    Return ComProxy.CreateProxy(Me, punk, t, nettype.VT())
   End Function
 
   Public Function GetInitData() As Object Implements INetFactory.GetInitData

@@ -416,7 +416,7 @@ Public Class NetType
                                MemberName As String, InvokeKind As Short,
                                ByRef Args As INetBox(), Names As String(),
                                ByRef Hint As Integer,
-                               ByRef Ex As INetBox) As INetBox
+                               ByRef Ex As INetBox) As INetBox Implements INetType.InvokeMember
     ' If dynamic method call...
     If ((InvokeKind And _VbMember.NetDynamic) <> 0) AndAlso
       TypeOf Box.GetValueRaw() Is System.Dynamic.IDynamicMetaObjectProvider Then
@@ -872,7 +872,7 @@ Public Class NetType
   Public Function Validate(Context As INetContext, MemberName As String,
                            InvokeKind As Short, NetTypes As INetType(), VTs As Integer(),
                            Names As String(), GenericCount As Integer,
-                           ByRef LateBound As Boolean) As INetMember
+                           ByRef LateBound As Boolean) As INetMember Implements INetType.Validate
     '
     ' This function will not return Nothing if LateBound is set true.
     ' I.e. LateBound wins every time.
@@ -935,8 +935,10 @@ Public Class NetType
         ReDim types(UBound(NetTypes))
         For i As Integer = 0 To UBound(NetTypes)
           If (Not NetTypes(i) Is Nothing) Then
-            ' Entries with no NetType stay Nothing, meaning an unknown argument type.
             types(i) = CType(NetTypes(i), NetType).MapType(VTs(i), typemap_)
+          Else
+            ' An entry with no NetType is an unknown argument type, looked up as Object.
+            types(i) = GetType(Object)
           End If
         Next
       End If

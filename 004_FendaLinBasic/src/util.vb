@@ -826,6 +826,14 @@ Friend Class _DelegateWrapper
     Return delegate_
   End Function
 
+  Public Sub Disconnect()
+    ' Gives back the reference taken in New, once: the pointer is forgotten after it.
+    If comdelegate_ <> IntPtr.Zero Then
+      Marshal.Release(comdelegate_)
+      comdelegate_ = IntPtr.Zero
+    End If
+  End Sub
+
   Public Function Invoke(ByVal Args() As Object) As Object
     ' Current thread is desired thread, can directly invoke
     If System.Threading.Thread.CurrentThread.ManagedThreadId = threadid_ Then

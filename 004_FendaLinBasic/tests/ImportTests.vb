@@ -1,0 +1,95 @@
+''' <summary>
+''' Jobs 5, 6, 7 and 17 through the import set: type lookups under imports, names shortened by
+''' imports, NetNames listings and the GAC list, through a context made as the host makes it.
+''' </summary>
+Public Class ImportTests
+  Private Shared Function Resolve(context As INetContext, name As String, ByRef matches As Integer) As INetType
+    Return context.ResolveNetType(name, matches)
+  End Function
+
+  Private Shared Function Lines(text As String) As String()
+    Return text.Split({vbCr(0), vbLf(0)}, StringSplitOptions.RemoveEmptyEntries)
+  End Function
+
+  <Fact>
+  Public Sub ImportFindsTypeByShortNameAndEmptyImportResets()
+    Dim host As New TestHost()
+    Dim matches As Integer
+    Assert.True(host.Context.AddImport("System.Text"))
+    Assert.Equal("System.Text.StringBuilder", Resolve(host.Context, "StringBuilder", matches).Name())
+    Assert.Equal(1, matches)
+    host.Context.AddImport("")
+    Assert.Null(Resolve(host.Context, "StringBuilder", matches))
+    Assert.Equal(0, matches)
+  End Sub
+
+  <Fact>
+  Public Sub NameUnderTwoImportsIsAmbiguous()
+    Dim host As New TestHost()
+    host.Context.AddImport("System.Runtime.Intrinsics.Arm")
+    host.Context.AddImport("System.Runtime.Intrinsics.X86")
+    Dim matches As Integer
+    Assert.Null(Resolve(host.Context, "Aes", matches))
+    Assert.Equal(2, matches)
+  End Sub
+
+  <Fact>
+  Public Sub ChildContextSeesParentImports()
+    Dim host As New TestHost()
+    host.Context.AddImport("System.Text")
+    Dim child = host.Factory.CreateNetContext("child")
+    child.AttachParent(host.Context)
+    Dim matches As Integer
+    Assert.Equal("System.Text.StringBuilder", Resolve(child, "StringBuilder", matches).Name())
+  End Sub
+
+  <Fact>
+  Public Sub VBNameIsTheFullGenericNameWhateverTheImports()
+    Dim host As New TestHost()
+    host.Context.AddImport("System.Collections.Generic")
+    Assert.Equal("System.Collections.Generic.List(Of System.Int32)", host.Resolve("System.Collections.Generic.List`1[System.Int32]").VBName())
+    Assert.Equal("System.Collections.Generic.Dictionary(Of System.String, System.Int32).KeyCollection",
+                 host.Resolve("System.Collections.Generic.Dictionary`2+KeyCollection[System.String,System.Int32]").VBName())
+  End Sub
+
+  <Fact>
+  Public Sub FullNameLosesTheLongestImport()
+    Dim host As New TestHost()
+    host.Context.AddImport("System")
+    host.Context.AddImport("System.Collections.Generic")
+    Assert.Equal("Dictionary(Of String, Integer).KeyCollection H", host.Context.NetNames(5, "Dictionary(Of String, Integer).KeyCollection"))
+    ' Imports handed in as host text, one a line.
+    Assert.Equal("Math H", host.Context.NetNames(5, ":Abs" & vbCrLf & "System" & vbCrLf & "System.Math"))
+  End Sub
+
+  <Fact>
+  Public Sub NetNamesListsMembersAndNamespaceTypes()
+    Dim host As New TestHost()
+    Assert.Contains("StringBuilder H", Lines(host.Context.NetNames(2, "System.Text")))
+    host.Context.AddImport("System.Text")
+    Assert.Contains("StringBuilder.Append A", Lines(host.Context.NetNames(3, "StringBuilder")))
+    Assert.Contains("StringBuilder.Append A", Lines(host.Context.NetNames(4, "StringBuilder|.Append")))
+  End Sub
+
+  <Fact>
+  Public Sub NetNamesGivesImportsAsHostText()
+    Dim host As New TestHost()
+    host.Context.AddImport("System.Text")
+    host.Context.AddImport("System.IO")
+    Assert.Equal("System.Text" & vbCrLf & "System.IO" & vbCrLf, host.Context.NetNames(14, ""))
+  End Sub
+
+  <Fact>
+  Public Sub GacListsSystemReferencesOnly()
+    Dim host As New TestHost()
+    ' A reference made from an assembly has no name of its own, so listed it would show as "@".
+    host.Context.AddAssembly(False, 0, host.Box(GetType(ImportTests).Assembly))
+    Assert.DoesNotContain("@", Lines(host.Context.GAC()))
+  End Sub
+
+  <Fact>
+  Public Sub ProxiedGenericArgumentShowsItsPlainName()
+    Dim host As New TestHost()
+    Assert.Equal("System.Collections.Generic.List(Of Foo) H", host.Context.NetNames(5, "System.Collections.Generic.List(Of $FendaLin(Foo=0))"))
+  End Sub
+End Class

@@ -1,0 +1,75 @@
+Imports System.Text
+
+''' <summary>
+''' Job 10: the operators the script applies to boxed .NET values, and user-defined operators
+''' picked by ValidateDyadicOp.
+''' </summary>
+Public Class OperatorTests
+  Private ReadOnly host_ As New TestHost()
+
+  Private Function Dyadic(a As Object, opnum As Short, b As Object) As Object
+    Return host_.Box(a).ExecDyadicOp(opnum, host_.Box(b)).GetValueRaw()
+  End Function
+
+  Private Function Monadic(opnum As Short, v As Object) As Object
+    Return host_.Box(v).ExecMonadicOp(opnum).GetValueRaw()
+  End Function
+
+  <Fact>
+  Public Sub ExecDyadicOp_AppliesVisualBasicOperators()
+    Assert.Equal(Of Object)(3, Dyadic(7, 3, 2))
+    Assert.Equal(Of Object)(1024.0, Dyadic(2, 0, 10))
+    Assert.Equal(Of Object)("ab3", Dyadic("ab", 20, 3))
+    Assert.Equal(Of Object)(True, Dyadic("abc", 23, "a*"))
+    ' Binary text comparison: "B" (66) sorts before "a" (97).
+    Assert.Equal(Of Object)(True, Dyadic("B", 9, "a"))
+  End Sub
+
+  <Fact>
+  Public Sub ExecMonadicOp_AppliesVisualBasicFunctions()
+    Assert.Equal(Of Object)(3, Monadic(0, -3))
+    Assert.Equal(Of Object)(-2.0, Monadic(23, -2.5))
+    Assert.Equal(Of Object)("ABC", Monadic(52, "abc"))
+    Assert.Equal(Of Object)("FF", Monadic(24, 255))
+  End Sub
+
+  <Fact>
+  Public Sub ExecBooleanOp_RefusesOpnumOutsideItsList()
+    ' 15 is And in ExecDyadicOp, but not a Boolean operator.
+    Assert.Throws(Of InvalidOperationException)(Function() host_.Box(True).ExecBooleanOp(15, host_.Box(True)))
+  End Sub
+
+  <Fact>
+  Public Sub ExecAssignOp_ChangesTheBoxInPlace()
+    Dim box = host_.Box(5)
+    box.ExecAssignOp(5, host_.Box(2)) ' 5 is ^= here, not + as in ExecDyadicOp.
+    Assert.Equal(Of Object)(25.0, box.GetValueRaw())
+  End Sub
+
+  <Fact>
+  Public Sub LateBoundCompoundAssignment_CombinesPropertyWithValue()
+    Dim sb As New StringBuilder("abcd")
+    Dim nt = host_.Resolve("System.Text.StringBuilder")
+    Dim args = {host_.Box(1)}
+    Dim ex As INetBox = Nothing
+    nt.InvokeMember(host_.Box(sb), host_.Context, "Length", 4, args, Nothing, 0, ex) ' Length -= 1
+    Assert.Null(ex)
+    Assert.Equal("abc", sb.ToString())
+
+    nt.InvokeMember(host_.Box(sb), host_.Context, "Length", 12, args, Nothing, 0, ex)
+    Assert.IsType(Of InvalidOperationException)(ex.GetValueRaw())
+    Assert.Equal("abc", sb.ToString())
+  End Sub
+
+  <Fact>
+  Public Sub ValidateDyadicOp_BindsUserDefinedOperator()
+    Dim dt = host_.Resolve("System.DateTime")
+    Dim member = dt.ValidateDyadicOp(6, host_.Resolve("System.TimeSpan"), 0) ' DateTime - TimeSpan
+    Assert.NotNull(member)
+    Dim args = {host_.Box(New DateTime(2024, 3, 1)), host_.Box(TimeSpan.FromDays(1))}
+    Dim ex As INetBox = Nothing
+    Dim result = member.InvokeMember(Nothing, 32, args, 0, False, ex)
+    Assert.Null(ex)
+    Assert.Equal(Of Object)(New DateTime(2024, 2, 29), result.GetValueRaw())
+  End Sub
+End Class
