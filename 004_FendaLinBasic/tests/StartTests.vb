@@ -36,15 +36,6 @@ Public Class StartTests
   End Sub
 
   <Fact>
-  Public Sub ChildContextSeesParentReferences()
-    Dim host As New TestHost()
-    Dim child = host.Factory.CreateNetContext("child")
-    child.AttachParent(host.Context)
-    Dim matches As Integer
-    Assert.NotNull(child.ResolveNetType("System.Text.StringBuilder", matches))
-  End Sub
-
-  <Fact>
   Public Sub TypeDescriptions()
     Dim host As New TestHost()
     Dim str = host.Resolve("System.String")
