@@ -12,7 +12,7 @@ Public Class ComProxy
     ''' <summary>
     ''' 破棄する
     ''' </summary>
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
         ' メソッド呼び出し
         CallMethod(obj_, "Dispose", False, New Object() {})
     End Sub

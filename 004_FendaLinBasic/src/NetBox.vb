@@ -774,23 +774,24 @@ Public Class NetBox
         Catch
         End Try
 
-        Dim s As String
-        s = Strings.Format(value_, Style)
-        System.Globalization.CultureInfo.CurrentCulture = culture
-        Return s
+        Try
+            Return Strings.Format(value_, Style)
+        Finally
+            System.Globalization.CultureInfo.CurrentCulture = culture
+        End Try
     End Function
 
     ''' <summary>
-    ''' A plain non-generic Task has no result and returns Nothing. For Task(Of T), Result is read
-    ''' late-bound and blocks until the task finishes. When the task faulted, the exception is
-    ''' handed back through Ex and the return value is Nothing, so callers must check Ex rather than
-    ''' the return value.
+    ''' A task with no Result property, such as a plain Task, returns Nothing. For Task(Of T),
+    ''' Result is read late-bound and blocks until the task finishes. When the task faulted or was
+    ''' cancelled, the exception is handed back through Ex and the return value is Nothing, so
+    ''' callers must check Ex rather than the return value.
     ''' </summary>
     Public Function TaskGetResult(ByRef Ex As INetBox) As INetBox
         Dim tsk As System.Threading.Tasks.Task = CType(value_, System.Threading.Tasks.Task)
-        If Not tsk.IsFaulted Then
+        If Not tsk.IsFaulted AndAlso Not tsk.IsCanceled Then
 
-            If tsk.GetType Is GetType(System.Threading.Tasks.Task) Then
+            If tsk.GetType().GetProperty("Result") Is Nothing Then
                 Return Nothing
             Else
                 Return factory_.CreateBox(value_.Result)

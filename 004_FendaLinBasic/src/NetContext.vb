@@ -1363,6 +1363,12 @@ Public Class NetContext
 			' gives "Dictionary`2[[<String AQN>],[<Int32 AQN>]]". Dots after the closing ")"
 			' become "+", so a trailing ".Enumerator" names the nested type "+Enumerator".
 			prefix = TrimTab(Left(prefix, i - 1)) & "`" & CStr(arity) & Replace(TrimTab(Mid(prefix, p)), ".", "+") & "[" & prefix_ & "]"
+			' A short generic name is looked up under the imports, as the non-generic branch does.
+			Dim gt As Type = Nothing
+			FindTypeNoCache(prefix, importprefixs, gt)
+			If gt IsNot Nothing AndAlso gt IsNot GetType(_AmbiguousType) Then
+				prefix = gt.FullName
+			End If
 		End If
 	End Sub
 
@@ -1408,6 +1414,8 @@ Public Class NetContext
 		If parentcontext_ IsNot Nothing Then
 			parentcontext_.childcontexts_.Add(Me)
 		End If
+		' Names resolved through the old parent no longer hold.
+		ClearCache()
 	End Sub
 
 	Public Function AddAssembly(ByVal Sys As Boolean, ByVal User As Short, ByVal Box As INetBox) As Boolean Implements INetContext.AddAssembly
@@ -1959,7 +1967,7 @@ default_:
 			' not listed.
 			If i >= syscount_ Then Exit For
 			If r.Valid Then
-				shortnames.Add(r.Reference)
+				shortnames.Add(AdjustAssemblyName(r.Assembly))
 			End If
 			i += 1
 		Next

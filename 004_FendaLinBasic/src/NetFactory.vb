@@ -103,7 +103,7 @@ Public Class NetFactory
   ''' </summary>
   Private Sub ResetRALC()
     If ralc_wr_ IsNot Nothing Then
-      scriptableassembcache_.Clear()
+      scriptableassembcache_?.Clear()
       ralc_.Unload()
       ralc_ = Nothing
       For ix = 1 To 10

@@ -327,12 +327,14 @@ Public Class NetType
     If Not typemap_ Is Nothing Then
       Dim oldvals As Type() = type_.GetGenericArguments()
       For Each oldval As Type In oldvals
-        If (If(oldval.IsArray, oldval.GetElementType(), oldval)).BaseType Is GetType(_TypeProxy) Then
-          ' A proxy type's name carries its typemap index after the first ten characters.
-          Dim oid As Integer = CInt(oldval.Name.Substring(10))
+        Dim elem As Type = If(oldval.IsArray, oldval.GetElementType(), oldval)
+        If elem.BaseType Is GetType(_TypeProxy) Then
+          ' A proxy type's name carries its typemap index after the first ten characters. An
+          ' array argument keeps its array part ("[]") after the marker.
+          Dim oid As Integer = CInt(elem.Name.Substring(10))
           Dim vt As Integer = typemap_(oid)
           Dim vtname As String = factory_.GetComCallback().GetVTName(vt)
-          Dim newval As String = "$FendaLin(" & vtname & "=" & vt & ")"
+          Dim newval As String = "$FendaLin(" & vtname & "=" & vt & ")" & oldval.Name.Substring(elem.Name.Length)
           Dim oldvalname As String = oldval.AssemblyQualifiedName
           ' Only the first remaining occurrence is replaced. Repeated arguments are therefore
           ' replaced one per loop pass, in argument order.
@@ -451,7 +453,8 @@ Public Class NetType
     Dim dynamic_prop_get As Boolean = vb_dynamic AndAlso ((InvokeKind And &H80) = 0)
     ' Compound assignments, meaning any kind above VbLet, run as three steps. First a Get with
     ' every argument after values(0). Then Util.SetOp_ combines the result with values(0). Finally
-    ' the result is stored back with a Let (kind 2). Example: values {rhs, i} gives opvals {i}.
+    ' the result is stored back with a Let (kind 2) that takes the indices, then the combined value,
+    ' as every Let does. Example: values {rhs, i} gives opvals {i} and the Let gets {i, result}.
     If (Not dynamic_prop_get) AndAlso ((InvokeKind And &HF) > 2) Then
       ' The inner call uses kind 1, so it cannot re-enter this branch.
       Dim invokekind1 As Short = (InvokeKind And &HFFF0) Or 1
@@ -465,8 +468,7 @@ Public Class NetType
       Dim hint1 As Integer = 0
       Dim opret As Object = InvokeMember_(Target, Context, MemberName, invokekind1, opvals, Names, hint1)
       Util.SetOp_(InvokeKind And 15, opret, values(0))
-      values(0) = opret
-      InvokeKind = (InvokeKind And &HFFF0) Or 2
+      Return InvokeMember_(Target, Context, MemberName, (InvokeKind And &HFFF0) Or 2, opvals.Concat({opret}).ToArray(), Names, Hint)
     End If
     Dim exception As Exception = Nothing
     Dim returnval As Object = Nothing
@@ -1498,18 +1500,17 @@ Public Class NetType
   End Function
 
   ''' <summary>
-  ''' Each parameter scores 10000 when it is exactly either operand type, or 100 when either operand
-  ''' is assignable to it. Position is ignored. Example: (Money, Object) with Money and Integer
-  ''' scores 10100.
+  ''' The first parameter is scored against the first operand and the second against the second:
+  ''' 10000 when it is exactly that operand's type, or 100 when the operand is assignable to it.
+  ''' Example: (Money, Object) with Money and Integer scores 10100.
   ''' </summary>
   Private Shared Function CalcScore(pis As ParameterInfo(), type1 As Type, type2 As Type) As Integer
     Dim score As Integer = 0
-    For Each pi As ParameterInfo In pis
-      If pi.ParameterType Is type1 OrElse
-        pi.ParameterType Is type2 Then
+    Dim operands() As Type = {type1, type2}
+    For i As Integer = 0 To 1
+      If pis(i).ParameterType Is operands(i) Then
         score += 10000
-      ElseIf IsAssignableFrom(pi.ParameterType, type1) OrElse
-        IsAssignableFrom(pi.ParameterType, type2) Then
+      ElseIf IsAssignableFrom(pis(i).ParameterType, operands(i)) Then
         score += 100
       End If
     Next

@@ -860,7 +860,9 @@ Friend Class _DelegateWrapper
         ' Wait at most one second for the invocation to start.
         ' If it hasn't started by then, abort it.
         If Not ewh.WaitOne(1000) Then
+          ' An aborted event never runs, so nothing would signal evh2.
           pe.Abort()
+          Return Nothing
         End If
 
         evh2.WaitOne()
@@ -870,6 +872,8 @@ Friend Class _DelegateWrapper
   End Function
 
   Public Function InvokeImpl(ByVal Args() As Object) As Object
+    ' A disconnected wrapper no longer calls the host.
+    If comdelegate_ = IntPtr.Zero Then Return Nothing
     Try
       ' Call back to the com callback to invoke the delegate.
 

@@ -94,6 +94,15 @@ Public Class BinderTests
   End Sub
 
   <Fact>
+  Public Sub FormatRestoresTheCultureWhenItThrows()
+    Dim host As New TestHost()
+    Dim culture = Globalization.CultureInfo.CurrentCulture
+    Dim box = DirectCast(host.Box(New Text.StringBuilder("x")), NetBox)
+    Assert.ThrowsAny(Of Exception)(Function() box.Format("N2", "de-DE"))
+    Assert.Same(culture, Globalization.CultureInfo.CurrentCulture)
+  End Sub
+
+  <Fact>
   Public Sub ExtensionMethodFromALoadedAssembly()
     Dim host As New TestHost()
     Assert.True(host.Context.AddAssembly(False, 1, host.Factory.LoadAssembly("System.Linq")))

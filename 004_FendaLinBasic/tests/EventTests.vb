@@ -137,6 +137,23 @@ Public Class EventTests
 
       Assert.Equal(42, counter.Count())
       delegates.ReleaseNetDelegates()
+      ' The handler is still attached, but a released delegate no longer reaches the host.
+      counter.Count()
+      Assert.Single(host.Callback.Invocations)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub DelegateCalledFromAnotherThreadWithoutPumpingReturns()
+    Dim host As New TestHost()
+    Using sd As New ScriptDelegate()
+      Dim delegates As INetBox = Nothing
+      Dim wrapper = host.Resolve("System.Action`1[System.Int32]").ManageNetDelegates(delegates, sd.Ptr, Nothing)
+      Dim f = DirectCast(CObj(wrapper.GetValueRaw()).GetDelegate(), Action(Of Integer))
+      Dim caller = Task.Run(Sub() f(3))
+      Assert.True(caller.Wait(10000))
+      Assert.Empty(host.Callback.Invocations)
+      delegates.ReleaseNetDelegates()
     End Using
   End Sub
 
@@ -158,6 +175,9 @@ Public Class EventTests
     Using sd As New ScriptDelegate()
       Assert.Throws(Of PlatformNotSupportedException)(
         Function() host.Factory.ModuleCast(sd.Ptr, host.Resolve("System.IComparable")))
+      ' An interface that inherits IDisposable gets past the proxy's creation too.
+      Assert.Throws(Of PlatformNotSupportedException)(
+        Function() host.Factory.ModuleCast(sd.Ptr, host.Resolve("System.Collections.Generic.IEnumerator`1[System.Int32]")))
     End Using
   End Sub
 End Class

@@ -44,6 +44,22 @@ Public Class ImportTests
   End Sub
 
   <Fact>
+  Public Sub ReattachedChildResolvesThroughItsNewParent()
+    Dim host As New TestHost()
+    host.Context.AddImport("System.Text")
+    Dim other = host.Factory.CreateNetContext("other")
+    other.AddSystemAssemblies(False)
+    other.AddImport("System.Collections.Generic")
+    Dim child = host.Factory.CreateNetContext("child")
+    child.AttachParent(host.Context)
+    Dim matches As Integer
+    Assert.NotNull(Resolve(child, "StringBuilder", matches))
+    child.AttachParent(other)
+    Assert.Null(Resolve(child, "StringBuilder", matches))
+    Assert.Equal("System.Collections.Generic.SortedSet`1", Resolve(child, "SortedSet`1", matches).Name())
+  End Sub
+
+  <Fact>
   Public Sub VBNameIsTheFullGenericNameWhateverTheImports()
     Dim host As New TestHost()
     host.Context.AddImport("System.Collections.Generic")
@@ -69,6 +85,10 @@ Public Class ImportTests
     host.Context.AddImport("System.Text")
     Assert.Contains("StringBuilder.Append A", Lines(host.Context.NetNames(3, "StringBuilder")))
     Assert.Contains("StringBuilder.Append A", Lines(host.Context.NetNames(4, "StringBuilder|.Append")))
+    ' A short generic name is found under the import too.
+    host.Context.AddImport("System.Collections.Generic")
+    Assert.Contains("Add A", Lines(host.Context.NetNames(3 Or 4096, "List(Of Integer)")))
+    Assert.Contains("List(Of Integer).Add A", Lines(host.Context.NetNames(4, "List(Of Integer)|Add")))
   End Sub
 
   <Fact>
@@ -80,16 +100,19 @@ Public Class ImportTests
   End Sub
 
   <Fact>
-  Public Sub GacListsSystemReferencesOnly()
+  Public Sub GacListsSystemReferencesOnceByName()
     Dim host As New TestHost()
-    ' A reference made from an assembly has no name of its own, so listed it would show as "@".
     host.Context.AddAssembly(False, 0, host.Box(GetType(ImportTests).Assembly))
-    Assert.DoesNotContain("@", Lines(host.Context.GAC()))
+    host.Context.AddAssembly(True, 0, host.Box(GetType(Assert).Assembly))
+    Dim gac = Lines(host.Context.GAC())
+    Assert.DoesNotContain("@", gac)
+    Assert.Equal(gac.Length, gac.Distinct().Count())
   End Sub
 
   <Fact>
   Public Sub ProxiedGenericArgumentShowsItsPlainName()
     Dim host As New TestHost()
     Assert.Equal("System.Collections.Generic.List(Of Foo) H", host.Context.NetNames(5, "System.Collections.Generic.List(Of $FendaLin(Foo=0))"))
+    Assert.Equal("System.Collections.Generic.List`1[[$FendaLin(VT3=3)[]]]", host.Resolve("System.Collections.Generic.List`1[[$FendaLin(Foo=3)[]]]").Name())
   End Sub
 End Class

@@ -55,10 +55,27 @@ Public Class OperatorTests
     nt.InvokeMember(host_.Box(sb), host_.Context, "Length", 4, args, Nothing, 0, ex) ' Length -= 1
     Assert.Null(ex)
     Assert.Equal("abc", sb.ToString())
+    Assert.Equal(Of Object)(1, args(0).GetValueRaw())
 
     nt.InvokeMember(host_.Box(sb), host_.Context, "Length", 12, args, Nothing, 0, ex)
     Assert.IsType(Of InvalidOperationException)(ex.GetValueRaw())
     Assert.Equal("abc", sb.ToString())
+  End Sub
+
+  <Fact>
+  Public Sub LateBoundCompoundAssignment_WithIndexStoresAtTheIndex()
+    Dim ex As INetBox = Nothing
+    Dim list As New List(Of Integer) From {9, 2, 3}
+    Dim args = {host_.Box(10), host_.Box(2)} ' l(2) += 10
+    host_.Resolve("System.Collections.Generic.List`1[System.Int32]").InvokeMember(host_.Box(list), host_.Context, "", 3, args, Nothing, 0, ex)
+    Assert.Null(ex)
+    Assert.Equal({9, 2, 13}, list)
+    Assert.Equal(Of Object)(10, args(0).GetValueRaw())
+
+    Dim numbers = {5, 8, 7}
+    host_.Resolve("System.Int32[]").InvokeMember(host_.Box(numbers), host_.Context, "", 3, {host_.Box(3), host_.Box(2)}, Nothing, 0, ex)
+    Assert.Null(ex)
+    Assert.Equal({5, 8, 10}, numbers)
   End Sub
 
   <Fact>
@@ -71,5 +88,11 @@ Public Class OperatorTests
     Dim result = member.InvokeMember(Nothing, 32, args, 0, False, ex)
     Assert.Null(ex)
     Assert.Equal(Of Object)(New DateTime(2024, 2, 29), result.GetValueRaw())
+
+    ' 2.0 * span: the operands are taken in order, so op_Multiply(Double, TimeSpan) is picked.
+    member = host_.Resolve("System.Double").ValidateDyadicOp(1, host_.Resolve("System.TimeSpan"), 0)
+    result = member.InvokeMember(Nothing, 32, {host_.Box(2.0), host_.Box(TimeSpan.FromHours(36))}, 0, False, ex)
+    Assert.Null(ex)
+    Assert.Equal(Of Object)(TimeSpan.FromDays(3), result.GetValueRaw())
   End Sub
 End Class

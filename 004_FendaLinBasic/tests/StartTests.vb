@@ -17,6 +17,25 @@ Public Class StartTests
   End Sub
 
   <Fact>
+  Public Sub SecondFactoryAfterAFileLoadedThroughTheReferenceContext()
+    ' On a thread of its own, so no earlier type check has filled the thread's caches.
+    Dim failure As Exception = Nothing
+    Dim worker As New Thread(
+      Sub()
+        Try
+          Dim util As New NetUtil()
+          Assert.NotNull(util.CreateNetFactory(New IntPtr(1)).LoadAssemblyFile(GetType(StartTests).Assembly.Location))
+          Assert.NotNull(util.CreateNetFactory(IntPtr.Zero))
+        Catch e As Exception
+          failure = e
+        End Try
+      End Sub)
+    worker.Start()
+    worker.Join()
+    Assert.Null(failure)
+  End Sub
+
+  <Fact>
   Public Sub PolicyFromInitDataRefusesAType()
     Dim host As New TestHost()
     Dim initdata = DirectCast(host.Factory.GetInitData(), Hashtable)
@@ -78,11 +97,19 @@ Public Class StartTests
     Dim faulted = DirectCast(host.Box(Task.FromException(Of Integer)(New TimeoutException("late"))), NetBox)
     Assert.Null(faulted.TaskGetResult(ex))
     Assert.IsType(Of TimeoutException)(ex.GetValueRaw())
+    ex = Nothing
+    Dim delay = Task.Delay(10)
+    delay.Wait()
+    Assert.Null(DirectCast(host.Box(delay), NetBox).TaskGetResult(ex))
+    Assert.Null(ex)
 
     Dim token = DirectCast(host.Factory.CancellationToken().GetValueRaw(), CancellationToken)
     host.Factory.CancellationTokenSourceCancel()
     Assert.True(token.IsCancellationRequested)
     Assert.False(DirectCast(host.Factory.CancellationToken().GetValueRaw(), CancellationToken).IsCancellationRequested)
+    Dim cancelled = DirectCast(host.Box(Task.FromCanceled(Of Integer)(token)), NetBox)
+    Assert.Null(cancelled.TaskGetResult(ex))
+    Assert.Equal("Task did Not run To completion.", DirectCast(ex.GetValueRaw(), Exception).Message)
   End Sub
 
   <Fact>
