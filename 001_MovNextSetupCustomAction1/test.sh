@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Builds part 001 (custom actions, the Windows Installer stand-in, the SQL Server stand-in if present, the tests)
 # and runs its tests under mono: in a private network namespace (the SQL stand-in takes 127.0.0.1:1433) and
-# under Xvfb (message boxes are Mono's real Windows Forms). Prints the runner's summary and "001: N passed, N failed".
+# under Xvfb (message boxes are Mono's real Windows Forms; -noreset, so the server doesn't refuse a
+# connection while it resets after its last client left). Prints the runner's summary and "001: N passed, N failed".
 set -e
 cd "$(dirname "$0")"
 tests=tests/MovNextSetupCustomAction1.Tests.csproj
@@ -10,7 +11,7 @@ if [ -f ../stubs/SqlServer/SqlServer.csproj ]; then dotnet build ../stubs/SqlSer
 runner="$(dotnet msbuild "$tests" -getProperty:PkgXunit_Runner_Console)/tools/net472/xunit.console.exe"
 out=$(mktemp)
 set +e
-(cd tests/bin/Debug/net48 && unshare -n bash -c 'ip link set lo up && xvfb-run -a mono "$0" MovNextSetupCustomAction1.Tests.dll -noshadow -parallel none -xml "$1"' "$runner" "$out.xml") 2>&1 | tee "$out"
+(cd tests/bin/Debug/net48 && unshare -n bash -c 'ip link set lo up && xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" mono "$0" MovNextSetupCustomAction1.Tests.dll -noshadow -parallel none -xml "$1"' "$runner" "$out.xml") 2>&1 | tee "$out"
 rc=${PIPESTATUS[0]}
 set -e
 # One line per test from the runner's xml report: <test name="..." ... result="Pass|Fail|Skip">
