@@ -8,11 +8,12 @@ Imports System.Dynamic
 Friend Class _DynamicStructure
   Inherits DynamicObject
 
-  Private ReadOnly factory_ As NetFactory
   Private ReadOnly dic_ As IDictionary(Of String, Object)
 
+  ''' <summary>
+  ''' The factory is not needed here.
+  ''' </summary>
   Friend Sub New(ByVal factory As NetFactory, ByVal dic As IDictionary(Of String, Object))
-    factory_ = factory
     dic_ = dic
   End Sub
 
@@ -67,19 +68,18 @@ End Class
 Friend Class _DynamicArray
   Inherits DynamicObject
 
-  Private ReadOnly factory_ As NetFactory
   Private ReadOnly values_ As Object()
 
-  Private Sub New(ByVal factory As NetFactory, ByVal values() As Object)
-    factory_ = factory
+  Private Sub New(ByVal values() As Object)
     values_ = values
   End Sub
 
   ''' <summary>
-  ''' values Nothing (what NetBox.Values gives for no arguments) makes an empty array.
+  ''' values Nothing (what NetBox.Values gives for no arguments) makes an empty array. The factory
+  ''' is not needed here.
   ''' </summary>
   Friend Shared Function Create(ByVal factory As NetFactory, ByVal values() As Object) As Object
-    Return New _DynamicArray(factory, If(values, New Object() {}))
+    Return New _DynamicArray(If(values, New Object() {}))
   End Function
 
   Public Overrides Function TryGetMember(ByVal binder As GetMemberBinder, ByRef result As Object) As Boolean
