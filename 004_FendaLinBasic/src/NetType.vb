@@ -1171,6 +1171,34 @@ Public Class NetType
     Return factory_.CreateBox(deproxiedtype_)
   End Function
 
+  ''' <summary>
+  ''' Converts boxval to t as BoxCast's default cast does; _Binder converts arguments with it too.
+  ''' </summary>
+  Friend Shared Function ConvertValue(factory As NetFactory, boxval As Object, t As Type, typemap() As Integer) As Object
+    Dim type As Type = boxval.[GetType]()
+    If t.IsEnum Then
+      Return System.Enum.ToObject(t, boxval)
+    Else
+      Dim mi As MethodInfo = GetConversionFromMethod(t, type)
+      If Not mi Is Nothing Then
+        ' implicit operator between "convertable" classes.
+        Return mi.Invoke(Nothing, New Object() {boxval})
+      ElseIf t.IsValueType Then
+        ' Handle the pointer types.
+        If t Is GetType(IntPtr) Then
+          Return New IntPtr(CType(boxval, Long))
+        ElseIf t Is GetType(UIntPtr) Then
+          Return New UIntPtr(CType(boxval, ULong))
+        Else
+          ' change from 1 base type to another before proxification.
+          Return Convert.ChangeType(boxval, t)
+        End If
+      Else
+        Return factory.Cast(boxval, t, typemap, type, True)
+      End If
+    End If
+  End Function
+
   ' This method returns the value in the NetBox, deproxified
   ' and carrying the indicated type (default is to preserve the
   ' varible's current type).
@@ -1204,31 +1232,7 @@ Public Class NetType
           Catch
           End Try
         End If
-        If t.IsEnum Then
-          boxval = System.Enum.ToObject(t, boxval)
-          Return factory_.CreateBox(boxval)
-        Else
-          Dim mi As MethodInfo = GetConversionFromMethod(t, type)
-          If Not mi Is Nothing Then
-            ' implicit operator between "convertable" classes.
-            boxval = mi.Invoke(Nothing, New Object() {boxval})
-            Return factory_.CreateBox(boxval)
-          ElseIf t.IsValueType Then
-            ' Handle the pointer types.
-            If t Is GetType(IntPtr) Then
-              boxval = New IntPtr(CType(boxval, Long))
-            ElseIf t Is GetType(UIntPtr) Then
-              boxval = New UIntPtr(CType(boxval, ULong))
-            Else
-              ' change from 1 base type to another before proxification.
-              boxval = Convert.ChangeType(boxval, t)
-            End If
-            Return factory_.CreateBox(boxval)
-          Else
-            Dim co As Object = factory_.Cast(boxval, t, typemap_, type, True)
-            Return factory_.CreateBox(co)
-          End If
-        End If
+        Return factory_.CreateBox(ConvertValue(factory_, boxval, t, typemap_))
       Case 1
         Dim co As Object = factory_.Cast(boxval, deproxiedtype_, typemap_, type, True)
         Return factory_.CreateBox(co)

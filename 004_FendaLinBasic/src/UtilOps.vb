@@ -213,32 +213,13 @@ Friend Module Util
   ''' <summary>
   ''' Combines target with value for a late-bound compound assignment (target op= value). The
   ''' kind is the low nibble of InvokeKind, and every kind above VbLet (2) comes here. Reading
-  ''' taken: kind - 3 is the assign opnum of NetBox.ExecAssignOp, in the same order, so 3 +=,
+  ''' taken: kind - 3 is the assign opnum of NetBox.ExecAssignOp, which does the work, so 3 +=,
   ''' 4 -=, 5 *=, 6 /=, 7 \=, 8 ^=, 9 &lt;&lt;=, 10 &gt;&gt;=, 11 &amp;=. Any other kind throws.
   ''' </summary>
   Sub SetOp_(op As Integer, ByRef target As Object, value As Object)
-    Select Case op
-      Case 3
-        target = Add_(target, value)
-      Case 4
-        target = Sub_(target, value)
-      Case 5
-        target = Mul_(target, value)
-      Case 6
-        target = Div_(target, value)
-      Case 7
-        target = IDv_(target, value)
-      Case 8
-        target = Pow_(target, value)
-      Case 9
-        target = Shl_(target, value)
-      Case 10
-        target = Shr_(target, value)
-      Case 11
-        target = Cat_(target, value)
-      Case Else
-        Throw New InvalidOperationException("Unknown assign kind.")
-    End Select
+    Dim box As New NetBox(Nothing, target)
+    box.ExecAssignOp(CShort(op - 3), New NetBox(Nothing, value))
+    target = box.GetValueRaw()
   End Sub
 
 End Module

@@ -164,19 +164,8 @@ Friend Class _Binder
     If value Is Nothing Then Return Nothing
     If type.IsByRef Then type = type.GetElementType()
     type = NetType.Deproxy(type, typemap_)
-    Dim vtype As Type = value.GetType()
     If type.IsInstanceOfType(value) Then Return value
-    Dim t As Type = Nullable.GetUnderlyingType(type)
-    If t Is Nothing Then t = type
-    If t.IsEnum Then Return System.Enum.ToObject(t, value)
-    Dim mi As MethodInfo = NetType.GetConversionFromMethod(t, vtype)
-    If mi IsNot Nothing Then Return mi.Invoke(Nothing, New Object() {value})
-    If t.IsValueType Then
-      If t Is GetType(IntPtr) Then Return New IntPtr(CType(value, Long))
-      If t Is GetType(UIntPtr) Then Return New UIntPtr(CType(value, ULong))
-      Return Convert.ChangeType(value, t)
-    End If
-    Return factory_.Cast(value, t, typemap_, vtype, True)
+    Return NetType.ConvertValue(factory_, value, If(Nullable.GetUnderlyingType(type), type), typemap_)
   End Function
 
   ''' <summary>
