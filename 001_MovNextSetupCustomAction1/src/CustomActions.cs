@@ -20,8 +20,8 @@ namespace MovNextSetupCustomAction1
             // fields separated by '#'. Each entry is appended after '|'. With MSSQLSERVER and
             // SQLEXPRESS installed this gives "SQLSERVER_PROP#10#10|(local)|(local)\SQLEXPRESS".
             string prop_value_exp = string.Format("{0}{1}{2}{3}{4}", "SQLSERVER_PROP", "#", 10, "#", 10);
-            RegistryKey localMachine64View;
-            RegistryKey key;
+            RegistryKey localMachine64View = null;
+            RegistryKey key = null;
             string[] valueNames = null;
 
             // A missing key or a value that is not a string array leaves valueNames null, which
@@ -35,6 +35,7 @@ namespace MovNextSetupCustomAction1
                 valueNames = (string[])key.GetValue("InstalledInstances");
             }
             catch (Exception) { }
+            finally { key?.Dispose(); localMachine64View?.Dispose(); }
 
             int count = -1;
             if (valueNames != null && valueNames.Length > 0)
@@ -96,14 +97,21 @@ namespace MovNextSetupCustomAction1
             }
             conn_str = conn_builder.ConnectionString;
 
-            SqlConnection conn = new SqlConnection(conn_str);
+            using SqlConnection conn = new SqlConnection(conn_str);
             try
             {
                 conn.Open();
             }
-            catch (Exception e1) { session.Log(e1.ToString()); }
+            catch (Exception e1)
+            {
+                // An unreachable server or a refused login is logged and gives SQL_INFORMATION 0.
+                session.Log(e1.ToString());
+                session["SQL_INFORMATION"] = "0";
+                session.Log("End CheckSqlServerInformation");
+                return ActionResult.Success;
+            }
 
-            SqlCommand cmd = new SqlCommand("SELECT @@VERSION", conn);
+            using SqlCommand cmd = new SqlCommand("SELECT @@VERSION", conn);
             SqlDataReader reader = cmd.ExecuteReader();
             if (reader.Read())
             {
@@ -124,7 +132,7 @@ namespace MovNextSetupCustomAction1
 
             if (create_perm_stat)
             {
-                cmd.CommandText = "SELECT HAS_PERMS_BY_NAME('', '', 'CREATE ANY DATABASE')";
+                cmd.CommandText = "SELECT HAS_PERMS_BY_NAME(NULL, NULL, 'CREATE ANY DATABASE')";
                 reader = cmd.ExecuteReader();
                 // create_perm_value stays 0 when no row is returned.
                 if (reader.Read())

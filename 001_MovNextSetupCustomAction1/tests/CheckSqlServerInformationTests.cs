@@ -78,13 +78,13 @@ namespace MovNextSetupCustomAction1.Tests
         }
 
         [Fact]
-        public void WrongPasswordFailsTheAction()
+        public void WrongPasswordIsLoggedAndGives0()
         {
             var run = Check(Sql2019, "(local)", "installer", "wrong");
 
-            Assert.Equal(1603, run.Result);
+            Assert.True(run.Result == 0, run.Output);
             Assert.Contains("Login failed for user 'installer'", run.Output);
-            Assert.False(run.Properties.ContainsKey("SQL_INFORMATION"), run.Output);
+            Assert.Equal("0", run.Properties["SQL_INFORMATION"]);
         }
     }
 }

@@ -1,8 +1,8 @@
 // Stand-in for SQL Server (and its Browser service), which cannot be had here: just enough TDS
 // for Mono's SqlClient on 127.0.0.1:1433 without TLS, a LOGIN7 password check against the logins
 // in the configuration file, the Browser answer on UDP 1434 for the configured named instance,
-// and answers to SELECT @@VERSION and SELECT HAS_PERMS_BY_NAME(..., '<permission>') from that
-// configuration. Any other batch gets an ERROR token.
+// and answers to SELECT @@VERSION and SELECT HAS_PERMS_BY_NAME(NULL, NULL, '<permission>') (server
+// level; any other securable gives NULL) from that configuration. Any other batch gets an ERROR token.
 // Usage: dotnet run --project stubs/SqlServer -- stubs/SqlServer/sqlserver.json
 using System.Net;
 using System.Net.Sockets;
@@ -146,7 +146,7 @@ static class Program
     static byte[] Batch(Login login, string sql)
     {
         var ms = new MemoryStream();
-        var perms = Regex.Match(sql, @"^SELECT\s+HAS_PERMS_BY_NAME\s*\(.*'([^']*)'\s*\)\s*;?$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+        var perms = Regex.Match(sql, @"^SELECT\s+HAS_PERMS_BY_NAME\s*\((.*),\s*'([^']*)'\s*\)\s*;?$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
         if (Regex.IsMatch(sql, @"^SELECT\s+@@VERSION\s*;?$", RegexOptions.IgnoreCase))
         {
             // COLMETADATA: one NVARCHAR(4000) column, no name; then its ROW.
@@ -161,8 +161,14 @@ static class Program
         {
             // COLMETADATA: one INTN(4) column, no name; then its ROW.
             ms.Write([0x81, 1, 0, 0, 0, 0, 0, 1, 0, 0x26, 4, 0]);
-            bool held = login.Permissions.Contains(perms.Groups[1].Value, StringComparer.OrdinalIgnoreCase);
-            ms.Write([0xD1, 4, held ? (byte)1 : (byte)0, 0, 0, 0]);
+            // Only the server-level form (NULL, NULL, ...) is known here; any other class is NULL (length 0).
+            if (!Regex.IsMatch(perms.Groups[1].Value, @"^\s*NULL\s*,\s*NULL\s*$", RegexOptions.IgnoreCase))
+                ms.Write([0xD1, 0]);
+            else
+            {
+                bool held = login.Permissions.Contains(perms.Groups[2].Value, StringComparer.OrdinalIgnoreCase);
+                ms.Write([0xD1, 4, held ? (byte)1 : (byte)0, 0, 0, 0]);
+            }
             Done(ms, 0x0010, 0xC1, 1);
         }
         else
