@@ -162,8 +162,9 @@ Module _DelegateRemoteTarget
 						End If
 						' ts was sized from the original count, and slot n + 16 or n + 32 always
 						' has n type parameters, so raising c here keeps ts matching the chosen
-						' slot.
-						If r Then
+						' slot. r moves on to the all-ByRef family only when the last parameter is
+						' ByRef too, so a single by-value parameter stays at slot 1.
+						If r AndAlso c > maxparamcount Then
 							c += maxparamcount
 						End If
 						targettype = s_ts(c).MakeGenericType(ts)

@@ -158,6 +158,13 @@ Public Class EventTests
   End Sub
 
   <Fact>
+  Public Sub RemoteDelegateForOneByValueParameter()
+    Dim create = GetType(NetFactory).Assembly.GetType("FendaLin.Basic._DelegateRemoteTarget").GetMethod("CreateGenericDelegate")
+    Dim handler = GetType(Action(Of Integer))
+    Assert.IsType(handler, create.Invoke(Nothing, {Nothing, handler, handler.GetMethod("Invoke")}))
+  End Sub
+
+  <Fact>
   Public Sub ValidateDelegateChecksTheParameters()
     Dim host As New TestHost()
     Dim handler = host.Resolve("System.EventHandler")
