@@ -83,6 +83,7 @@ Public Class NetContext
 		findtypecache_.Clear()
 		findmembercache_.Clear()
 		findextendcache_.Clear()
+		globalfindmembercache_.Clear()
 		allimportdefscache_(0) = Nothing
 		allimportdefscache_(1) = Nothing
 		' A child's lookups and imports fall back to this context, so its caches go stale together
@@ -440,18 +441,17 @@ Public Class NetContext
 							' When diagnosing missing references look for assemblies with missing references
 							If Prefix = "" Then
 								If r.Assembly Is Nothing Then
-									' " O" is appended to each "!" entry. Unlike the dict.Add
-									' calls in the other branches, these calls do not check
-									' ContainsKey first.
+									' " O" is appended to each "!" entry. A reference named twice
+									' is listed once.
 									Dim name As String = "!" & r.Reference & " O"
-									dict.Add(name, Nothing)
+									AddNetTypeName(dict, name)
 								End If
 								For Each mr As String In r.MissingReferences
 									' Keeps only the simple name, the text before the first comma,
 									' of each missing reference.
 									mr = mr.Substring(0, mr.IndexOf(","c))
 									Dim name As String = "!" & r.Name & " *requires missing reference for* " & mr & " O"
-									dict.Add(name, Nothing)
+									AddNetTypeName(dict, name)
 								Next
 							End If
 						Case 9
@@ -494,7 +494,7 @@ Public Class NetContext
 									If t IsNot Nothing Then
 										If includeall Then
 											'add all prototypes
-											For Each m As MemberInfo In t.GetDefaultMembers()
+											For Each m As MemberInfo In t.GetMembers()
 												AddNetMemberPrototype(dict, importdefs, Flags, "", m, True, t, False)
 											Next
 										ElseIf defaultinstances Then
@@ -836,13 +836,14 @@ Public Class NetContext
 
 	Friend Function FindType(ByVal TypeName As String) As Type
 		' A leading ";" means the lookup uses only the empty import prefix. The ";" is stripped
-		' before the name is used as the cache key.
+		' from the name looked up but kept in the cache key, so the two lookups are cached apart.
+		Dim key As String = TypeName
 		Dim useimports As Boolean = Not TypeName.StartsWith(";")
 		If Not useimports Then TypeName = Mid(TypeName, 2)
 		Dim t As Type = Nothing
-		If findtypecache_.TryGetValue(TypeName, t) Then Return t
+		If findtypecache_.TryGetValue(key, t) Then Return t
 		FindTypeNoCache(TypeName, AllImportPrefixs(useimports), t)
-		findtypecache_.Add(TypeName, t)
+		findtypecache_.Add(key, t)
 		Return t
 	End Function
 
@@ -1072,8 +1073,8 @@ Public Class NetContext
 			Case MemberTypes.Method
 				Dim mi As MethodInfo = CType(m, MethodInfo)
 				If CBool(flags And 2048) OrElse mi.IsStatic = CBool(flags And 65536) Then
-					' With needparams set, a method still qualifies through its return type.
-					If Not needparams OrElse mi.GetParameters().Length > 0 OrElse mi.ReturnType IsNot Nothing OrElse mi.ReturnType.IsArray Then
+					' With needparams set, a method still qualifies through an array return type.
+					If Not needparams OrElse mi.GetParameters().Length > 0 OrElse mi.ReturnType IsNot Nothing AndAlso mi.ReturnType.IsArray Then
 						If IsMethodVisible(mi, t) Then
 							prototype = GetPrototype(importdefs, m.Name, mi, flags, abbrev, extend)
 						End If

@@ -137,14 +137,14 @@ Public Class NetFactory
 
     ' Maps the core library folder to the desktop runtime folder beside it, for example
     ' "...\shared\Microsoft.NETCore.App\6.0.5" to "...\shared\Microsoft.WindowsDesktop.App", and
-    ' keeps the highest version subfolder. If the path has no such segment, desktopappdir_ stays
-    ' Nothing and assembly resolution later probes "\" alone.
+    ' keeps the highest version subfolder. If the path has no such segment, or the desktop folder
+    ' is missing, desktopappdir_ stays Nothing and assembly resolution later probes "\" alone.
     Dim desktopdir = IO.Path.GetDirectoryName(GetType(Integer).Assembly.Location)
     Dim ix = desktopdir.IndexOf("\Microsoft.NETCore.App\")
     If ix <> -1 Then
       desktopdir = desktopdir.Substring(0, ix) & "\Microsoft.WindowsDesktop.App"
       Dim bestver As String = Nothing
-      For Each subdir In IO.Directory.EnumerateDirectories(desktopdir)
+      For Each subdir In If(IO.Directory.Exists(desktopdir), IO.Directory.EnumerateDirectories(desktopdir), Enumerable.Empty(Of String)())
         Dim ver = GetVersion(IO.Path.GetFileName(subdir))
         ' VB compares Nothing as an empty string, so the first parsable folder always beats the
         ' starting value. The zero padding from GetVersion makes plain string order match version

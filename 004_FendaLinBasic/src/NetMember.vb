@@ -344,7 +344,8 @@ Invoke:
                         result = mi.Invoke(target, BindingFlags.Default, netbinder, Values, Nothing)
                     Else
                         result = mi.Invoke(valuebox, BindingFlags.Default, netbinder, Values, Nothing)
-                        box.SetValue(target)
+                        ' After a member chain, target is the chain's result, not the box's value.
+                        If memberinfo1_ Is Nothing Then box.SetValue(target)
                     End If
 
                     ' The actual type of an Object result is known only at run time, so it is
@@ -399,7 +400,7 @@ Invoke:
                         fi.SetValue(target, Values(0), BindingFlags.Default, netbinder, Nothing)
                     Else
                         fi.SetValue(valuebox, Values(0), BindingFlags.Default, netbinder, Nothing)
-                        box.SetValue(target)
+                        If memberinfo1_ Is Nothing Then box.SetValue(target)
                     End If
                 Else
                     result = fi.GetValue(target)

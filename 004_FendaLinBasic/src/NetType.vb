@@ -647,7 +647,8 @@ Public Class NetType
                     End If
                   Catch generic As Exception
                     exception = generic
-                    exception = mmexception
+                    ' The earlier not-found error is kept where there is one.
+                    If mmexception IsNot Nothing Then exception = mmexception
                   End Try
                 Catch mm As MissingMethodException
                   exception = mm
@@ -678,7 +679,7 @@ Public Class NetType
                     exception = te
                   End If
                 Catch generic As Exception
-                  exception = mmexception
+                  exception = If(mmexception, generic)
                 End Try
                 If Not nobind Then
                   Hint = select_
@@ -861,10 +862,10 @@ Public Class NetType
 
   Friend Shared Function RequiresParams(mi As MemberInfo, pis As ParameterInfo(), extension As Boolean) As Boolean
     Dim first As Integer = If([extension], 1, 0)
-    If pis Is Nothing OrElse pis.Length < first Then
+    If pis Is Nothing OrElse pis.Length <= first Then
       Return False
     End If
-    If first = pis.Length AndAlso IsParamArray(mi) Then
+    If first = pis.Length - 1 AndAlso IsParamArray(mi) Then
       Return False
     End If
     ' Parameters are required when the first counted parameter is not optional.

@@ -442,7 +442,7 @@ Friend Class _Reference
             mod1 = assembly_.GetType(imp)
         End If
         If Not mod1 Is Nothing Then
-            If IsExtensionModule(mod1, type) Then
+            If IsExtensionModule(mod1, type) AndAlso factory_.IsTypeAllowed(mod1) Then
                 methodinfos.Add(mod1)
             End If
         Else
@@ -468,6 +468,8 @@ Friend Class _Reference
         End Get
     End Property
     Private Shared Function ToHex(ByVal bytes As Byte()) As String
+        ' A name without a key token gives Nothing, which VB compares equal to "".
+        If bytes Is Nothing Then Return Nothing
         Dim sb As New StringBuilder
         For Each b In bytes
             sb.Append(b.ToString("x2"))
@@ -484,7 +486,7 @@ Friend Class _Reference
         Dim assemblyname As New AssemblyName(fullname_)
         Dim name As New AssemblyName(load_name)
         If assemblyname.Name <> name.Name OrElse
-            assemblyname.CultureInfo.ToString() <> name.CultureInfo.ToString() OrElse
+            assemblyname.CultureInfo?.ToString() <> name.CultureInfo?.ToString() OrElse
             ToHex(assemblyname.GetPublicKeyToken()) <> ToHex(name.GetPublicKeyToken()) OrElse
             assemblyname.Version < name.Version Then
             Return False

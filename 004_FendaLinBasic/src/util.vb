@@ -203,8 +203,8 @@ Friend Class _SearchCriteria
         ' matched through their PropertyInfo instead.
         If m.IsSpecialName Then Return 0
         If generictypes IsNot Nothing Then
-          If Not m.IsGenericMethodDefinition AndAlso _
-             m.GetParameters().Length <> generictypes.Length Then Return 0
+          If Not m.IsGenericMethodDefinition OrElse _
+             m.GetGenericArguments().Length <> generictypes.Length Then Return 0
           m = m.MakeGenericMethod(generictypes)
         ElseIf m.ContainsGenericParameters Then
           ' An open generic method cannot be scored without type arguments.
@@ -763,7 +763,7 @@ Friend Class _DelegateWrapper
     For i = 0 To pis.Length - 1
       ilg.Emit(Reflection.Emit.OpCodes.Ldloc, Args)
       ilg.Emit(Reflection.Emit.OpCodes.Ldc_I4, i)
-      ilg.Emit(Reflection.Emit.OpCodes.Ldarg, i + 1)
+      ilg.Emit(Reflection.Emit.OpCodes.Ldarg, CShort(i + 1))
       Dim ptype As Type = pis(i).ParameterType
       If ptype.IsByRef Then
         ' Dereference byref params
@@ -798,7 +798,7 @@ Friend Class _DelegateWrapper
       ' stays on top for Ret.
       Dim ptype As Type = pis(i).ParameterType
       If ptype.IsByRef Then
-        ilg.Emit(Reflection.Emit.OpCodes.Ldarg, i + 1)
+        ilg.Emit(Reflection.Emit.OpCodes.Ldarg, CShort(i + 1))
         ilg.Emit(Reflection.Emit.OpCodes.Ldloc, Args)
         ilg.Emit(Reflection.Emit.OpCodes.Ldc_I4, i)
         ilg.Emit(Reflection.Emit.OpCodes.Ldelem_Ref)

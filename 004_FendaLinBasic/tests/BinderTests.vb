@@ -120,6 +120,52 @@ Public Class BinderTests
     Dim str = host.Resolve("System.String")
     Assert.NotNull(Validate(host, str, "Twice", VbMethod))
     Assert.Null(Validate(host, str, "Twice", &H5000S))
+    ' &H6000: the first counted parameter must be required; none at all, or only a ParamArray, is not.
+    Assert.Null(Validate(host, str, "Twice", &H6000S))
+    Assert.Null(Validate(host, host.Resolve("System.Text.StringBuilder"), "Length", &H6000S))
+    Assert.Null(Validate(host, str, "Joined", &H6000S))
+  End Sub
+
+  <Fact>
+  Public Sub ImportNamingARefusedModuleGivesNoExtension()
+    Dim host As New TestHost()
+    DirectCast(host.Factory.GetInitData(), Hashtable)("AllowType") = New Func(Of Type, Boolean)(Function(t) t IsNot GetType(BinderTestExtensions))
+    host.Context.AddAssembly(False, 1, host.Box(GetType(BinderTests).Assembly))
+    host.Context.AddImport("FendaLin.Basic.Tests.BinderTestExtensions")
+    Assert.Null(Validate(host, host.Resolve("System.String"), "Twice", VbMethod))
+  End Sub
+
+  <Fact>
+  Public Sub DefaultMemberOfAStructResultLeavesTheTargetAlone()
+    Dim host As New TestHost()
+    host.Context.AddAssembly(False, 1, host.Box(GetType(BinderTests).Assembly))
+    Dim sample = New Sample()
+    Dim target = host.Box(sample)
+    Dim cell = Validate(host, host.Resolve("FendaLin.Basic.Tests.Sample"), "Row", VbGet, host.Resolve("System.Int32"))
+    Assert.Equal(Of Object)(30, Early(cell, target, VbGet, {host.Box(3)}))
+    Assert.Same(sample, target.GetValueRaw())
+  End Sub
+
+  <Fact>
+  Public Sub ExplicitTypeArgumentSkipsOverloadsOfOtherArity()
+    Dim host As New TestHost()
+    Dim sbt = host.Resolve("System.Text.StringBuilder")
+    Dim latebound As Boolean
+    Dim create = host.Resolve("System.Activator").Validate(host.Context, "CreateInstance", VbStatic, {sbt}, {sbt.VT()}, Nothing, 1, latebound)
+    Assert.IsType(Of Text.StringBuilder)(Early(create, Nothing, VbStatic, Nothing))
+  End Sub
+
+  <Fact>
+  Public Sub ArgumentsOnAResultWithoutDefaultMemberFailAlsoWithTheHint()
+    Dim host As New TestHost()
+    Dim sbt = host.Resolve("System.Text.StringBuilder")
+    Dim sb = host.Box(New Text.StringBuilder("abc"))
+    Dim hint As Integer
+    For i = 1 To 2
+      Dim ex As INetBox = Nothing
+      sbt.InvokeMember(sb, host.Context, "Length", VbMethod, {host.Box(0)}, Nothing, hint, ex)
+      Assert.NotNull(ex)
+    Next
   End Sub
 End Class
 
@@ -128,4 +174,21 @@ Public Module BinderTestExtensions
   Public Function Twice(s As String) As String
     Return s & s
   End Function
+
+  <System.Runtime.CompilerServices.Extension>
+  Public Function Joined(s As String, ParamArray more As String()) As String
+    Return s & String.Concat(more)
+  End Function
 End Module
+
+Public Structure Row
+  Default Public ReadOnly Property Item(i As Integer) As Integer
+    Get
+      Return i * 10
+    End Get
+  End Property
+End Structure
+
+Public Class Sample
+  Public ReadOnly Property Row As New Row()
+End Class

@@ -18,6 +18,8 @@ Public Class ImportTests
     Assert.True(host.Context.AddImport("System.Text"))
     Assert.Equal("System.Text.StringBuilder", Resolve(host.Context, "StringBuilder", matches).Name())
     Assert.Equal(1, matches)
+    ' A leading ";" looks the name up without the imports.
+    Assert.Null(Resolve(host.Context, ";StringBuilder", matches))
     host.Context.AddImport("")
     Assert.Null(Resolve(host.Context, "StringBuilder", matches))
     Assert.Equal(0, matches)
@@ -89,6 +91,34 @@ Public Class ImportTests
     host.Context.AddImport("System.Collections.Generic")
     Assert.Contains("Add A", Lines(host.Context.NetNames(3 Or 4096, "List(Of Integer)")))
     Assert.Contains("List(Of Integer).Add A", Lines(host.Context.NetNames(4, "List(Of Integer)|Add")))
+    ' Prototypes for "*": every member that takes arguments, not the indexer alone.
+    Assert.Contains(Lines(host.Context.NetNames(4 Or 1048576, "StringBuilder|*")), Function(p) p.StartsWith("Append("))
+  End Sub
+
+  <Fact>
+  Public Sub MemberLookupForgetsAReferenceThatWasReset()
+    Dim host As New TestHost()
+    host.Context.AddAssembly(False, 1, host.Factory.LoadAssembly("System.Web.HttpUtility"))
+    Dim query = ":UrlEncode" & vbCrLf & "System.Web" & vbCrLf & "System.Web.HttpUtility"
+    Assert.Equal("HttpUtility H", host.Context.NetNames(5, query))
+    host.Context.AddAssembly(False, 1, host.Box(Nothing))
+    Assert.Equal("", host.Context.NetNames(5, query))
+  End Sub
+
+  <Fact>
+  Public Sub DiagnosisListsAMissingReferenceOnce()
+    Dim host As New TestHost()
+    host.Context.AddAssembly(False, 1, host.Box("No.Such.Assembly"))
+    host.Context.AddAssembly(False, 1, host.Box("No.Such.Assembly"))
+    Assert.Single(Lines(host.Context.NetNames(1, "")), "!No.Such.Assembly O")
+  End Sub
+
+  <Fact>
+  Public Sub ResolveAssemblyAnswersAPlainName()
+    Dim host As New TestHost()
+    Dim assembly = Reflection.Assembly.Load(IO.File.ReadAllBytes(GetType(ImportTests).Assembly.Location))
+    host.Context.AddAssembly(False, 1, host.Box(assembly))
+    Assert.Same(assembly, DirectCast(host.Context, NetContext).ResolveAssembly(Nothing, New ResolveEventArgs("FendaLinBasic.Tests")))
   End Sub
 
   <Fact>

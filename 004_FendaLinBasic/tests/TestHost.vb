@@ -19,7 +19,8 @@ Public Class TestCallback
 
   Public Function FindNetType(Name As String) As INetType Implements ICOMCallback.FindNetType
     Dim t As INetType = Nothing
-    Types.TryGetValue(Name, t)
+    ' A generic parameter has no name to look up.
+    If Name IsNot Nothing Then Types.TryGetValue(Name, t)
     Return t
   End Function
 
