@@ -646,9 +646,8 @@ Public Class NetType
                       exception = tie
                     End If
                   Catch generic As Exception
-                    exception = generic
                     ' The earlier not-found error is kept where there is one.
-                    If mmexception IsNot Nothing Then exception = mmexception
+                    exception = If(mmexception, generic)
                   End Try
                 Catch mm As MissingMethodException
                   exception = mm
