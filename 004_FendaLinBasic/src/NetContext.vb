@@ -126,8 +126,7 @@ Public Class NetContext
 		' For an imported COM type, this returns the interface carrying CoClassAttribute, not the
 		' coclass itself.
 		If Not type.IsImport Then Return Nothing
-		Dim ifs() As Type = type.GetInterfaces()
-		For Each i As Type In ifs
+		For Each i As Type In type.GetInterfaces()
 			If GetCoClassImplementation(i) IsNot Nothing Then
 				Return i
 			End If
@@ -151,10 +150,10 @@ Public Class NetContext
 	Private Function GetExtensionMethod(ByVal type As Type, ByVal importprefixs As List(Of String), ByVal name As String, ByVal pts() As Type, ByVal InvokeKind As Short) As System.Reflection.MethodInfo
 		For select_ As Integer = 0 To 1
 			For Each r As _Reference In references_(select_)
-				Dim method As System.Reflection.MemberInfo = r.GetExtensionMethod(findextendcache_, type, importprefixs, name, pts, InvokeKind)
+				Dim method As System.Reflection.MethodInfo = r.GetExtensionMethod(findextendcache_, type, importprefixs, name, pts, InvokeKind)
 				' The first match wins, and this context's references are searched before its
 				' parents'.
-				If method IsNot Nothing Then Return CType(method, MethodInfo)
+				If method IsNot Nothing Then Return method
 			Next
 		Next
 		If parentcontext_ IsNot Nothing Then
@@ -292,14 +291,7 @@ Public Class NetContext
 					name = name.Substring(i + 1)
 				End If
 			End If
-			Dim bf As BindingFlags = BindingFlags.IgnoreCase Or BindingFlags.Public Or BindingFlags.FlattenHierarchy
-			If CBool(flags And 65536) Then
-				bf = bf Or BindingFlags.Static
-			Else
-				bf = bf Or BindingFlags.Instance
-			End If
-			Dim ms() As MemberInfo = NetType.GetMember(t, name, CBool(flags And 65536))
-			For Each m As MemberInfo In ms
+			For Each m As MemberInfo In NetType.GetMember(t, name, CBool(flags And 65536))
 				If (m.MemberType = MemberTypes.Event) = CBool(flags And 262144) Then
 					If CBool(flags And 1048576) Then
 						AddNetMemberPrototype(dict, importdefs, flags, prefix, m, needparams, t, False)
@@ -410,8 +402,8 @@ Public Class NetContext
 				' The secondary value is filled only in mode 12, with the declaring type's name
 				' adjusted against an empty import set.
 				If (flags And 31) = 12 Then
-					Dim importdefs2 As New _ImportDefs("", False)
-					secondary = factory_.AdjustedTypeName(t, Nothing, importdefs2, flags, True, True)
+					Dim emptyimports As New _ImportDefs("", False)
+					secondary = factory_.AdjustedTypeName(t, Nothing, emptyimports, flags, True, True)
 				End If
 				dict.Add(prototype, secondary)
 			End If
@@ -578,24 +570,24 @@ Public Class NetContext
 										sb.AppendLine("assembly_name=" & t.Assembly.FullName)
 										Return sb.ToString()
 									Else
-										Dim namespc As String = factory_.AdjustedTypeName(t, Nothing, importdefs, Flags, False, False)
+										Dim adjustedname As String = factory_.AdjustedTypeName(t, Nothing, importdefs, Flags, False, False)
 										Dim match_ As Boolean = False
-										If namespc.StartsWith(imp, StringComparison.InvariantCultureIgnoreCase) Then
-											Dim nslen As Integer = Len(namespc)
-											If implen = nslen OrElse (implen < nslen AndAlso namespc.Chars(implen) = "("c) Then
+										If adjustedname.StartsWith(imp, StringComparison.InvariantCultureIgnoreCase) Then
+											Dim adjustedlen As Integer = Len(adjustedname)
+											If implen = adjustedlen OrElse (implen < adjustedlen AndAlso adjustedname.Chars(implen) = "("c) Then
 												match_ = True
 											End If
 										End If
 										If match_ Then
 											Dim sb As New StringBuilder
-											Dim nom As String = Left(namespc, implen)
+											Dim nom As String = Left(adjustedname, implen)
 											Dim j As Integer = nom.LastIndexOf("."c)
 											If j <> -1 Then nom = nom.Substring(j + 1)
 											sb.AppendLine()
 											sb.AppendLine("symbol_kind=Type")
 											sb.AppendLine("symbol_name=" & nom)
 											sb.AppendLine("net_version=" & (6).ToString())
-											sb.AppendLine("type_name=" & namespc)
+											sb.AppendLine("type_name=" & adjustedname)
 											sb.AppendLine("assembly_name=" & t.Assembly.FullName)
 											Return sb.ToString()
 										End If
@@ -686,44 +678,44 @@ Public Class NetContext
 										Else
 											For Each imp As String In imps
 												Dim match_ As String = Nothing
-												Dim namespc As Integer = Len(imp)
+												Dim implen As Integer = Len(imp)
 												If Right(imp, 1) = "*" Then
 													' Partial generic match. With imp "Foo.List*", the
 													' name "Foo.List(Of T)" has "(" where imp has "*".
 													' The text before that position is compared, and
 													' "List(Of T)" plus the kind marker is added.
-													If t.IsGenericTypeDefinition AndAlso Mid(name, namespc, 1) = "(" Then
-														namespc -= 1
-														If StrComp(Left(name, namespc), Left(imp, namespc), CompareMethod.Text) = 0 Then
+													If t.IsGenericTypeDefinition AndAlso Mid(name, implen, 1) = "(" Then
+														implen -= 1
+														If StrComp(Left(name, implen), Left(imp, implen), CompareMethod.Text) = 0 Then
 															' Get last occurrence of both '.' and '+' - take the greater of the two
-															Dim i As Integer = InStrRev(name, ".", namespc)
-															Dim j As Integer = InStrRev(name, "+", namespc)
+															Dim i As Integer = InStrRev(name, ".", implen)
+															Dim j As Integer = InStrRev(name, "+", implen)
 															If j > i Then
 																i = j
 															End If
 															If i > 0 Then
 																match_ = Mid(name, i + 1) & GetNetTypeKind(t)
-															ElseIf InStr(namespc + 2, name, "+") = 0 Then
+															ElseIf InStr(implen + 2, name, "+") = 0 Then
 																match_ = name & GetNetTypeKind(t)
 															End If
 														End If
 													End If
-												ElseIf namespc = 0 Then
+												ElseIf implen = 0 Then
 													Dim i As Integer = InStr(name, ".")
 													If i > 0 Then
 														match_ = Left(name, i - 1) & " O"
 													Else
 														match_ = name & GetNetTypeKind(t)
 													End If
-												ElseIf namespc < namelen AndAlso name.Chars(namespc) = "."c AndAlso StrComp(Left(name, namespc), imp, CompareMethod.Text) = 0 Then
-													Dim i As Integer = InStr(namespc + 2, name, ".")
+												ElseIf implen < namelen AndAlso name.Chars(implen) = "."c AndAlso StrComp(Left(name, implen), imp, CompareMethod.Text) = 0 Then
+													Dim i As Integer = InStr(implen + 2, name, ".")
 													If i > 0 Then
-														match_ = Mid(name, namespc + 2, i - namespc - 2) & " O"
+														match_ = Mid(name, implen + 2, i - implen - 2) & " O"
 													Else
-														Dim j As Integer = InStr(namespc + 2, name, "+")
+														Dim j As Integer = InStr(implen + 2, name, "+")
 														If j = 0 Then
 															' E.g. My.Forms
-															match_ = Mid(name, namespc + 2) & GetNetTypeKind(t)
+															match_ = Mid(name, implen + 2) & GetNetTypeKind(t)
 														Else
 															' E.g. FendaLin.Basic.Manager+Event
 															' A child namespace is being declared within the current namespace -- so do not declare it as another namespace.  It will be declared as part of the current namespace in due course
@@ -736,17 +728,17 @@ Public Class NetContext
 									Case 15
 										If Not t.IsAbstract Then
 											For Each imp As String In imps
-												Dim namespc As Integer = Len(imp)
+												Dim implen As Integer = Len(imp)
 												' Only types strictly below a non-empty import are
 												' listed. Deeper namespaces appear as a single
 												' segment with " O".
-												If 0 < namespc AndAlso namespc < namelen AndAlso name.Chars(namespc) = "."c AndAlso StrComp(Left(name, namespc), imp, CompareMethod.Text) = 0 Then
+												If 0 < implen AndAlso implen < namelen AndAlso name.Chars(implen) = "."c AndAlso StrComp(Left(name, implen), imp, CompareMethod.Text) = 0 Then
 													Dim match_ As String = Nothing
-													Dim i As Integer = InStr(namespc + 2, name, ".")
+													Dim i As Integer = InStr(implen + 2, name, ".")
 													If i = 0 Then
-														match_ = Mid(name, namespc + 2) & GetNetTypeKind(t)
+														match_ = Mid(name, implen + 2) & GetNetTypeKind(t)
 													Else
-														match_ = Mid(name, namespc + 2, i - namespc - 2) & " O"
+														match_ = Mid(name, implen + 2, i - implen - 2) & " O"
 													End If
 													AddNetTypeName(dict, match_)
 												End If
@@ -898,10 +890,8 @@ Public Class NetContext
 					Return m.Name & " A"
 				End If
 			Case MemberTypes.Property
-				Dim pi As PropertyInfo = CType(m, PropertyInfo)
 				Return m.Name & " B"
 			Case MemberTypes.Field
-				Dim fi As FieldInfo = CType(m, FieldInfo)
 				Return m.Name & IIf(t.IsEnum, " E", " B")
 			Case MemberTypes.Event
 				Return m.Name & " D"
@@ -1340,30 +1330,30 @@ Public Class NetContext
 		Else
 			Dim arity As Integer = 0
 			Dim p As Integer = i + 4
-			Dim prefix_ As String = ""
+			Dim arglist As String = ""
 			Do
 				' Each argument runs from p up to the next top-level "," or the ")" closing the
 				' list. A result of 0 means the list never closes, and the prefix is then left
 				' unchanged.
 				Dim s As Integer = FindSep(p, prefix)
 				If s = 0 Then Exit Sub
-				Dim cat As String = TrimTab(Mid(prefix, p, s - p))
+				Dim typearg As String = TrimTab(Mid(prefix, p, s - p))
 				Dim last As Boolean = Mid(prefix, s, 1) = ")"
 				' Arguments may themselves be generic or contain markers, so each one is converted
 				' recursively before lookup. An argument that cannot be found is written as
 				' Object, so the arity still matches.
-				AdjustToNetTypeName_(cat, importprefixs, True, proxyindex)
-				Dim t As Type = FindTypeNoCache_(cat, importprefixs, True, proxyindex)
-				prefix_ &= "[" & (If(t, GetType(Object))).AssemblyQualifiedName & "]"
+				AdjustToNetTypeName_(typearg, importprefixs, True, proxyindex)
+				Dim t As Type = FindTypeNoCache_(typearg, importprefixs, True, proxyindex)
+				arglist &= "[" & (If(t, GetType(Object))).AssemblyQualifiedName & "]"
 				arity += 1
 				p = s + 1
 				If last Then Exit Do
-				prefix_ &= ","
+				arglist &= ","
 			Loop
 			' Rebuilds the name in reflection form. For "Dictionary(Of String, Integer)" this
 			' gives "Dictionary`2[[<String AQN>],[<Int32 AQN>]]". Dots after the closing ")"
 			' become "+", so a trailing ".Enumerator" names the nested type "+Enumerator".
-			prefix = TrimTab(Left(prefix, i - 1)) & "`" & CStr(arity) & Replace(TrimTab(Mid(prefix, p)), ".", "+") & "[" & prefix_ & "]"
+			prefix = TrimTab(Left(prefix, i - 1)) & "`" & CStr(arity) & Replace(TrimTab(Mid(prefix, p)), ".", "+") & "[" & arglist & "]"
 			' A short generic name is looked up under the imports, as the non-generic branch does.
 			Dim gt As Type = Nothing
 			FindTypeNoCache(prefix, importprefixs, gt)
@@ -1553,47 +1543,47 @@ Public Class NetContext
 				If j = 0 Then GoTo default_
 				' Find the type directly, without use of imports
 				Dim rawtype As String = Left(Prefix, j - 1)
-				Dim tmp As Type = Nothing
+				Dim foundtype As Type = Nothing
 				' The type is looked up directly, without the cache.
-				FindTypeNoCache(rawtype, importdefs.Imps, tmp)
-				If tmp Is Nothing OrElse tmp Is GetType(_AmbiguousType) Then Return ""
+				FindTypeNoCache(rawtype, importdefs.Imps, foundtype)
+				If foundtype Is Nothing OrElse foundtype Is GetType(_AmbiguousType) Then Return ""
 				Dim emptyimports As New _ImportDefs("", False)
 				Dim withns As Boolean = (Flags And 16384) = 0
 
-				rawtype = factory_.AdjustedTypeName(tmp, Nothing, emptyimports, Flags, withns, True)
+				rawtype = factory_.AdjustedTypeName(foundtype, Nothing, emptyimports, Flags, withns, True)
 				Dim typename As String = rawtype
 				j = typename.LastIndexOf("."c)
 				If j <> -1 Then typename = typename.Substring(j + 1)
 				Dim sb As New StringBuilder
 				sb.AppendLine()
-				Dim signature As String = "Interface"
-				If tmp.IsEnum Then
-					signature = "Enum"
-				ElseIf tmp.IsClass Then
-					If NetType.IsDelegate(tmp) Then
-						signature = "Delegate"
-					ElseIf tmp.GetConstructors().Length = 0 Then
+				Dim symbolkind As String = "Interface"
+				If foundtype.IsEnum Then
+					symbolkind = "Enum"
+				ElseIf foundtype.IsClass Then
+					If NetType.IsDelegate(foundtype) Then
+						symbolkind = "Delegate"
+					ElseIf foundtype.GetConstructors().Length = 0 Then
 						' A class without constructors is reported as a Module.
-						signature = "Module"
+						symbolkind = "Module"
 					Else
-						signature = "Class"
+						symbolkind = "Class"
 					End If
-				ElseIf tmp.IsValueType Then
-					signature = "Structure"
+				ElseIf foundtype.IsValueType Then
+					symbolkind = "Structure"
 				End If
-				sb.AppendLine("symbol_kind=" & signature)
+				sb.AppendLine("symbol_kind=" & symbolkind)
 				sb.AppendLine("symbol_name=" & typename)
 				sb.AppendLine("net_version=" & (6).ToString())
 				sb.AppendLine("type_name=" & rawtype)
-				sb.AppendLine("assembly_name=" & tmp.Assembly.FullName)
+				sb.AppendLine("assembly_name=" & foundtype.Assembly.FullName)
 				' With the Integer.MinValue bit set, only the symbol header is returned, without
 				' enum values or members.
 				If (Flags And Integer.MinValue) <> 0 Then Return sb.ToString()
-				If tmp.IsEnum Then
+				If foundtype.IsEnum Then
 					' The enum's underlying type is reported by its language keyword, with Integer
 					' as the default.
 					Dim enumutype As String = "Integer"
-					Select Case Type.GetTypeCode(tmp.UnderlyingSystemType)
+					Select Case Type.GetTypeCode(foundtype.UnderlyingSystemType)
 						Case TypeCode.Byte
 							enumutype = "Byte"
 						Case TypeCode.SByte
@@ -1611,14 +1601,14 @@ Public Class NetContext
 						Case TypeCode.UInt64
 							enumutype = "ULong"
 					End Select
-					For Each nm As String In [Enum].GetNames(tmp)
+					For Each nm As String In [Enum].GetNames(foundtype)
 						sb.AppendLine("*members=" & nm & " As " & enumutype)
 					Next
 				Else
 					Dim constructors As New StringBuilder
 					Dim members As New StringBuilder
 					Dim events As New StringBuilder
-					For Each mi As MemberInfo In tmp.GetMembers()
+					For Each mi As MemberInfo In foundtype.GetMembers()
 						Select Case mi.MemberType
 							Case MemberTypes.Constructor
 								Dim ci As ConstructorInfo = CType(mi, ConstructorInfo)
@@ -1629,13 +1619,13 @@ Public Class NetContext
 								If Not fi.IsPublic Then Continue For
 								' Members of a type without constructors (reported as "Module")
 								' are never marked Shared, even when static.
-								Dim method As String = If(signature = "Module" Or Not fi.IsStatic, "", "Shared ")
-								members.AppendLine("*members=" & method & GetPrototype(importdefs, fi.Name, fi, Flags, False))
+								Dim shared_ As String = If(symbolkind = "Module" Or Not fi.IsStatic, "", "Shared ")
+								members.AppendLine("*members=" & shared_ & GetPrototype(importdefs, fi.Name, fi, Flags, False))
 							Case MemberTypes.Property
 								Dim pi As PropertyInfo = CType(mi, PropertyInfo)
 								If pi.IsSpecialName Then Continue For
 								Dim shared_ As String = ""
-								If signature <> "Module" Then
+								If symbolkind <> "Module" Then
 									Dim method As MethodInfo = pi.GetGetMethod()
 									If method Is Nothing Then method = pi.GetSetMethod()
 									If method IsNot Nothing AndAlso method.IsStatic Then
@@ -1649,14 +1639,14 @@ Public Class NetContext
 							Case MemberTypes.Method
 								Dim mim As MethodInfo = CType(mi, MethodInfo)
 								If Not mim.IsPublic OrElse mim.IsSpecialName Then Continue For
-								Dim method As String = If(signature = "Module" Or Not mim.IsStatic, "", "Shared ")
-								members.AppendLine("*members=" & method & GetPrototype(importdefs, mim.Name, mim, Flags, False, False))
+								Dim shared_ As String = If(symbolkind = "Module" Or Not mim.IsStatic, "", "Shared ")
+								members.AppendLine("*members=" & shared_ & GetPrototype(importdefs, mim.Name, mim, Flags, False, False))
 							Case MemberTypes.Event
 								Dim ei As EventInfo = CType(mi, EventInfo)
 								If ei.IsSpecialName Then Continue For
 								Dim d As MethodInfo = ei.EventHandlerType.GetMethod("Invoke")
-								Dim method As String = If(signature = "Module" Or Not d.IsStatic, "", "Shared ")
-								events.AppendLine("*events=" & method & GetPrototype(importdefs, ei.Name, d, Flags, False, False))
+								Dim shared_ As String = If(symbolkind = "Module" Or Not d.IsStatic, "", "Shared ")
+								events.AppendLine("*events=" & shared_ & GetPrototype(importdefs, ei.Name, d, Flags, False, False))
 						End Select
 					Next
 					sb.Append(constructors)
@@ -1772,43 +1762,43 @@ default_:
 			Return result
 		End If
 
-		Dim sb2 As New StringBuilder
+		Dim output As New StringBuilder
 		If dict.Count > 0 Then
 			If CBool(Flags And 4096) Then
 				' Remove the longest matching import from every name
 
 				' Given the first key, get the longest matching import
-				Dim key1 As String = ""
+				Dim firstkey As String = ""
 				For Each k As String In dict.Keys
-					key1 = k
+					firstkey = k
 					Exit For
 				Next
-				Dim k2 As Integer = 1
-				For Each k As String In importdefs.Imps
-					Dim k3 As String = k & "."
-					Dim k4 As Integer = Len(k3)
-					' k2 is the 1-based start that Mid uses, and 1 keeps the whole name. With
-					' import "System.IO" and first key "System.IO.File", k3 is 10 characters long,
-					' so k2 = 11 and "File" is emitted. The cut length comes from the first key
+				Dim start As Integer = 1
+				For Each imp As String In importdefs.Imps
+					Dim impdot As String = imp & "."
+					Dim impdotlen As Integer = Len(impdot)
+					' start is the 1-based start that Mid uses, and 1 keeps the whole name. With
+					' import "System.IO" and first key "System.IO.File", impdot is 10 characters long,
+					' so start = 11 and "File" is emitted. The cut length comes from the first key
 					' only and is applied to every key.
-					If k4 > k2 AndAlso StrComp(k3, Left(key1, k4), CompareMethod.Text) = 0 Then
-						k2 = k4 + 1
+					If impdotlen > start AndAlso StrComp(impdot, Left(firstkey, impdotlen), CompareMethod.Text) = 0 Then
+						start = impdotlen + 1
 					End If
 				Next
 
 				For Each k As String In dict.Keys
-					sb2.AppendLine(Mid(k, k2))
+					output.AppendLine(Mid(k, start))
 				Next
 			Else
 				If namenets Then
-					sb2.AppendLine()
+					output.AppendLine()
 					If Prefix.EndsWith("*") Then
-						sb2.AppendLine("symbol_kind=Type")
+						output.AppendLine("symbol_kind=Type")
 					Else
 						If (Flags And 262144) = 0 Then
-							sb2.AppendLine("symbol_kind=Method")
+							output.AppendLine("symbol_kind=Method")
 						Else
-							sb2.AppendLine("symbol_kind=Event")
+							output.AppendLine("symbol_kind=Event")
 
 						End If
 					End If
@@ -1830,10 +1820,10 @@ default_:
 							Exit For
 						End If
 					Next
-					sb2.AppendLine("symbol_name=" & symname)
+					output.AppendLine("symbol_name=" & symname)
 					If symtyp IsNot Nothing Then
-						sb2.AppendLine("net_version=" & (6).ToString())
-						sb2.AppendLine("type_name=" & symtyp)
+						output.AppendLine("net_version=" & (6).ToString())
+						output.AppendLine("type_name=" & symtyp)
 					End If
 				End If
 
@@ -1843,18 +1833,18 @@ default_:
 					For Each k As String In dict.Keys
 						If namenets Then
 							If CBool(Flags And 262144) Then
-								sb2.Append("*events=")
+								output.Append("*events=")
 							Else
-								sb2.Append("*members=")
+								output.Append("*members=")
 							End If
 						End If
-						sb2.AppendLine(k)
+						output.AppendLine(k)
 					Next
 
 				End If
 			End If
 		End If
-		Return sb2.ToString()
+		Return output.ToString()
 	End Function
 
 	Public Function ResolveNetType(ByVal Name As String, ByRef Matches As Integer) As INetType Implements INetContext.ResolveNetType
@@ -1879,14 +1869,14 @@ default_:
 			Else
 				Dim proxyindexlist As New List(Of Integer)
 				Dim proxyindex As Integer = 0
-				Dim name1 As String = Name
+				Dim expandedname As String = Name
 				Dim p As Integer
 				Do
-					p = InStr(name1, "$FendaLin(")
+					p = InStr(expandedname, "$FendaLin(")
 					If p = 0 Then
 						Exit Do
 					End If
-					Dim e As Integer = InStr(p, name1, ")")
+					Dim e As Integer = InStr(p, expandedname, ")")
 					If e = 0 OrElse e < p Then
 						Return Nothing
 					End If
@@ -1894,7 +1884,7 @@ default_:
 					' integer after "=" is kept, and it goes into proxyindexes in order of
 					' appearance. A missing "=" or a non-integer index makes the whole name
 					' unresolvable.
-					Dim key As String = Mid(name1, p + 9, e - p - 9)
+					Dim key As String = Mid(expandedname, p + 9, e - p - 9)
 					Dim n As Integer = InStr(key, "=")
 					If n = 0 Then
 						Return Nothing
@@ -1906,27 +1896,27 @@ default_:
 					' The proxy type comes from a running counter (proxyindex), not from the
 					' parsed index. The nth marker always gets the nth proxy type.
 					Dim proxytype As System.Type = _TypeProxy.GetNextProxyType(proxyindex)
-					If Mid(name1, e + 1, 1) = "[" Then
-						Dim e2 As Integer = InStr(e, name1, "]")
-						If e2 = 0 Then
+					If Mid(expandedname, e + 1, 1) = "[" Then
+						Dim bracketend As Integer = InStr(e, expandedname, "]")
+						If bracketend = 0 Then
 							Return Nothing
 						End If
 						' Rank counts the characters from "[" up to just before "]". So "[]" gives
 						' 1 and "[,]" gives 2. Rank 1 uses MakeArrayType() so the result is a
 						' vector, not a rank-1 multidimensional array.
-						Dim rank As Integer = e2 - e - 1
+						Dim rank As Integer = bracketend - e - 1
 						If rank = 1 Then
 							proxytype = proxytype.MakeArrayType()
 						Else
 							proxytype = proxytype.MakeArrayType(rank)
 						End If
-						e = e2
+						e = bracketend
 					End If
-					name1 = Left(name1, p - 1) & proxytype.AssemblyQualifiedName & Mid(name1, e + 1)
+					expandedname = Left(expandedname, p - 1) & proxytype.AssemblyQualifiedName & Mid(expandedname, e + 1)
 					proxyindexlist.Add(index)
 				Loop
 				proxyindexes = proxyindexlist.ToArray()
-				t = FindType(name1)
+				t = FindType(expandedname)
 			End If
 		End If
 		If t IsNot Nothing Then
@@ -1979,7 +1969,6 @@ default_:
 			' de-duplicates the names.
 			Dim trustedAssembliesAppContext As Object = AppContext.GetData("TRUSTED_PLATFORM_ASSEMBLIES")
 			For Each part As Object In trustedAssembliesAppContext.Split(IO.Path.PathSeparator)
-				Dim filename As String = IO.Path.GetFileName(part)
 				Try
 					Dim assem As Assembly = factory_.LoadAssemblyFrom(CStr(part))
 					shortnames.Add(AdjustAssemblyName(assem))
