@@ -1,7 +1,7 @@
 Imports System.Reflection
 
 ''' <summary>
-''' Wraps one .NET member for the script engine. When MemberInfo1 is set, it is read first with no
+''' Wraps one .NET member for the script engine. When NoParamMember is set, it is read first with no
 ''' arguments, and its result becomes the target of the main member.
 ''' </summary>
 Public Class NetMember
@@ -10,8 +10,8 @@ Implements INetMember
 
 Private factory_ As NetFactory
 Private typemap_() As Int32
-Private memberinfo1_ As MemberInfo
-Private memberinfo2_ As MemberInfo 'can be deproxied.
+Private noparammember_ As MemberInfo
+Private memberinfo_ As MemberInfo 'can be deproxied.
 Private extension_ As Boolean
 
 Private resulttype_ As Type
@@ -24,41 +24,42 @@ Private settingallowed_ As Boolean
 Private rank_ As Int16 'If array.
 Private nullableresult_ As Boolean
 
-Friend Sub New(ByVal factory As NetFactory, ByVal type2 As Type, ByVal typemap() As Int32, ByVal memberinfo2 As System.Reflection.MemberInfo, ByVal [extension] As Boolean)
+Friend Sub New(ByVal factory As NetFactory, ByVal type As Type, ByVal typemap() As Int32, ByVal memberinfo As System.Reflection.MemberInfo, ByVal [extension] As Boolean)
     factory_ = factory
-    memberinfo2_ = memberinfo2
+    memberinfo_ = memberinfo
     typemap_ = typemap
     extension_ = [extension]
-    Dim ts As Type = Nothing
+    Dim resulttype As Type = Nothing
 
     ' The allow check runs before any state is derived, so a disallowed member never yields a
     ' usable instance.
-    If factory_.IsMemberAllowed(type2, memberinfo2) = False Then
-        If memberinfo2.MemberType = MemberTypes.Constructor Then
+    If factory_.IsMemberAllowed(type, memberinfo) = False Then
+        If memberinfo.MemberType = MemberTypes.Constructor Then
             Throw New Exception("New not allowed.")
         Else
             Throw New Exception("Call not allowed.")
         End If
     End If
 
-    Select Case memberinfo2_.MemberType
+    Select Case memberinfo_.MemberType
         Case MemberTypes.Constructor
-            ts = CType(memberinfo2_, ConstructorInfo).DeclaringType
+            resulttype = CType(memberinfo_, ConstructorInfo).DeclaringType
         Case MemberTypes.Method
-            ts = CType(memberinfo2_, MethodInfo).ReturnType
+            resulttype = CType(memberinfo_, MethodInfo).ReturnType
         Case MemberTypes.Field
-            ts = CType(memberinfo2_, FieldInfo).FieldType
+            resulttype = CType(memberinfo_, FieldInfo).FieldType
         Case MemberTypes.Property
-            ts = CType(memberinfo2_, PropertyInfo).PropertyType
+            resulttype = CType(memberinfo_, PropertyInfo).PropertyType
     End Select
 
-    ' Deproxy must run before InitResultType, because that method reads memberinfo2_ to check for
-    ' a property setter. ts was taken from the proxied member, so it may still hold proxy types.
-    memberinfo2_ = NetType.Deproxy(memberinfo2, typemap_)
+    ' Deproxy must run before InitResultType, because that method reads memberinfo_ to check for
+    ' a property setter. resulttype was taken from the proxied member, so it may still hold
+    ' proxy types.
+    memberinfo_ = NetType.Deproxy(memberinfo, typemap_)
 
     ' Void methods leave resulttype_ as Nothing, so ResultNetType returns Nothing for them.
-    If ts Is GetType(Void) = False Then
-        InitResultType(ts)
+    If resulttype Is GetType(Void) = False Then
+        InitResultType(resulttype)
     End If
 End Sub
 
@@ -68,7 +69,7 @@ Friend Sub New(ByVal factory As NetFactory, ByVal type As Type, ByVal typemap() 
 
     If factory_.IsMemberAllowed(type, pi) = False Then Throw New Exception("Call not allowed.")
 
-    memberinfo2_ = NetType.Deproxy(pi, typemap_)
+    memberinfo_ = NetType.Deproxy(pi, typemap_)
     InitResultType(pi.PropertyType)
 End Sub
 
@@ -78,7 +79,7 @@ Friend Sub New(ByVal factory As NetFactory, ByVal type As Type, ByVal typemap() 
 
     If factory_.IsMemberAllowed(type, fi) = False Then Throw New Exception("Call not allowed.")
 
-    memberinfo2_ = NetType.Deproxy(fi, typemap_)
+    memberinfo_ = NetType.Deproxy(fi, typemap_)
     InitResultType(fi.FieldType)
 End Sub
 
@@ -103,28 +104,28 @@ Private Sub InitResultType(ByVal t As Type)
         nullableresult_ = (Nullable.GetUnderlyingType(resulttype_) IsNot Nothing)
     End If
 
-    If memberinfo2_.MemberType = MemberTypes.Property Then
-        Dim pi As System.Reflection.PropertyInfo = CType(memberinfo2_, System.Reflection.PropertyInfo)
+    If memberinfo_.MemberType = MemberTypes.Property Then
+        Dim pi As System.Reflection.PropertyInfo = CType(memberinfo_, System.Reflection.PropertyInfo)
         settingallowed_ = (pi.GetSetMethod IsNot Nothing)
     End If
 End Sub
 
-Friend WriteOnly Property MemberInfo1() As MemberInfo
+Friend WriteOnly Property NoParamMember() As MemberInfo
     Set(ByVal value As MemberInfo)
-        memberinfo1_ = NetType.Deproxy(value, typemap_)
+        noparammember_ = NetType.Deproxy(value, typemap_)
     End Set
 End Property
 
 Public Function Name() As String Implements INetMember.Name
-    If memberinfo1_ Is Nothing Then
-        Return memberinfo2_.Name
+    If noparammember_ Is Nothing Then
+        Return memberinfo_.Name
     Else
-        Return memberinfo1_.Name
+        Return noparammember_.Name
     End If
 End Function
 
 Public Function ResultNetType(ByVal IsSet As Boolean, ByRef Dim_ As Short, ByRef VT As Integer) As INetType Implements INetMember.ResultNetType
-    If IsSet AndAlso settingallowed_ = False AndAlso memberinfo2_.MemberType = MemberTypes.Property Then
+    If IsSet AndAlso settingallowed_ = False AndAlso memberinfo_.MemberType = MemberTypes.Property Then
         Throw New Exception("Property is read only.")
     End If
 
@@ -176,16 +177,16 @@ Public Function InvokeMember_(ByVal box As NetBox, ByVal invokekind As Int16, By
     Dim result As Object = Nothing
     Dim setting As Boolean = False
 
-    ' The low 4 bits select the kind, and 2 means a set.
+    ' The low 4 bits select the kind, and VbLet means a set.
     Select Case invokekind And 15 '0xF
-        Case 2
+        Case _VbMember.VbLet
             setting = True
     End Select
 
     Dim target As Object = Nothing
 
-    ' When bit 32 is set, no target is read from the box.
-    If extension_ = False AndAlso (invokekind And 32) = 0 Then
+    ' When VbStatic is set, no target is read from the box.
+    If extension_ = False AndAlso (invokekind And _VbMember.VbStatic) = 0 Then
         If box IsNot Nothing Then target = box.GetValueRaw
 
         If target Is Nothing Then
@@ -194,23 +195,23 @@ Public Function InvokeMember_(ByVal box As NetBox, ByVal invokekind As Int16, By
     End If
 
     Try
-        If memberinfo1_ IsNot Nothing Then
-            target = NetType.TryComCast(target, memberinfo1_.DeclaringType)
+        If noparammember_ IsNot Nothing Then
+            target = NetType.TryComCast(target, noparammember_.DeclaringType)
 
             ' Calling on the boxed value type and then writing target back into the box keeps any
             ' changes the member made to the struct.
             Dim valuebox As ValueType = TryCast(target, ValueType)
 
-            Select Case memberinfo1_.MemberType
+            Select Case noparammember_.MemberType
                 Case System.Reflection.MemberTypes.Method
-                    Dim method As System.Reflection.MethodInfo = CType(memberinfo1_, MethodInfo)
+                    Dim method As System.Reflection.MethodInfo = CType(noparammember_, MethodInfo)
                     If valuebox Is Nothing Then
                         target = method.Invoke(target, Nothing)
                     Else
                         target = method.Invoke(valuebox, Nothing)
                     End If
                 Case System.Reflection.MemberTypes.Property
-                    Dim pi As System.Reflection.PropertyInfo = CType(memberinfo1_, PropertyInfo)
+                    Dim pi As System.Reflection.PropertyInfo = CType(noparammember_, PropertyInfo)
                     Dim method As System.Reflection.MethodInfo = pi.GetGetMethod
 
                     If valuebox Is Nothing Then
@@ -219,7 +220,7 @@ Public Function InvokeMember_(ByVal box As NetBox, ByVal invokekind As Int16, By
                         target = method.Invoke(valuebox, Nothing)
                     End If
                 Case System.Reflection.MemberTypes.Field
-                    Dim fi As System.Reflection.FieldInfo = CType(memberinfo1_, FieldInfo)
+                    Dim fi As System.Reflection.FieldInfo = CType(noparammember_, FieldInfo)
 
                     If valuebox Is Nothing Then
                         target = fi.GetValue(target)
@@ -233,26 +234,26 @@ Public Function InvokeMember_(ByVal box As NetBox, ByVal invokekind As Int16, By
             End If
         End If
 
-        Dim netbinder As System.Reflection.Binder = New _Binder(factory_, memberinfo2_.DeclaringType, typemap_)
+        Dim netbinder As System.Reflection.Binder = New _Binder(factory_, memberinfo_.DeclaringType, typemap_)
 
-        Select Case memberinfo2_.MemberType
+        Select Case memberinfo_.MemberType
             Case MemberTypes.Constructor, MemberTypes.Method, MemberTypes.Property
                 'Special handling for method/property with parameterarray.
                 Dim ci As ConstructorInfo = Nothing
                 Dim mi As System.Reflection.MethodInfo = Nothing
                 Dim pis() As ParameterInfo = Nothing
 
-                Select Case memberinfo2_.MemberType
+                Select Case memberinfo_.MemberType
                     Case MemberTypes.Constructor
-                        ci = CType(memberinfo2_, ConstructorInfo)
+                        ci = CType(memberinfo_, ConstructorInfo)
                         pis = ci.GetParameters()
 
                     Case MemberTypes.Method
-                        mi = CType(memberinfo2_, MethodInfo)
+                        mi = CType(memberinfo_, MethodInfo)
                         pis = mi.GetParameters()
 
                     Case MemberTypes.Property
-                        Dim pi As PropertyInfo = CType(memberinfo2_, PropertyInfo)
+                        Dim pi As PropertyInfo = CType(memberinfo_, PropertyInfo)
 
                         If setting Then
                             mi = pi.GetSetMethod
@@ -270,7 +271,7 @@ Public Function InvokeMember_(ByVal box As NetBox, ByVal invokekind As Int16, By
                 Dim canbegivingarray As Boolean = True
                 Dim ArgLen As Int32 = If(Values Is Nothing, 0, Values.Length)
 
-                If NetType.IsParamArray(memberinfo2_) Then
+                If NetType.IsParamArray(memberinfo_) Then
                     ' Script arguments are passed straight through only when their count matches
                     ' and the last one is already an array the parameter accepts. Otherwise the
                     ' trailing arguments are packed into a new array.
@@ -332,8 +333,8 @@ Public Function InvokeMember_(ByVal box As NetBox, ByVal invokekind As Int16, By
 
 Invoke:
                 ' After a member chain, target may still need a COM cast to the declaring type of
-                ' memberinfo2_.
-                target = NetType.TryComCast(target, memberinfo2_.DeclaringType)
+                ' memberinfo_.
+                target = NetType.TryComCast(target, memberinfo_.DeclaringType)
 
                 If ci IsNot Nothing Then
                     result = ci.Invoke(BindingFlags.Default, netbinder, Values, Nothing)
@@ -345,7 +346,7 @@ Invoke:
                     Else
                         result = mi.Invoke(valuebox, BindingFlags.Default, netbinder, Values, Nothing)
                         ' After a member chain, target is the chain's result, not the box's value.
-                        If memberinfo1_ Is Nothing Then box.SetValue(target)
+                        If noparammember_ Is Nothing Then box.SetValue(target)
                     End If
 
                     ' The actual type of an Object result is known only at run time, so it is
@@ -392,7 +393,7 @@ Invoke:
                 End If
 
             Case MemberTypes.Field
-                Dim fi As FieldInfo = CType(memberinfo2_, FieldInfo)
+                Dim fi As FieldInfo = CType(memberinfo_, FieldInfo)
                 If setting Then
                     Dim valuebox As ValueType = TryCast(target, ValueType)
 
@@ -400,7 +401,7 @@ Invoke:
                         fi.SetValue(target, Values(0), BindingFlags.Default, netbinder, Nothing)
                     Else
                         fi.SetValue(valuebox, Values(0), BindingFlags.Default, netbinder, Nothing)
-                        If memberinfo1_ Is Nothing Then box.SetValue(target)
+                        If noparammember_ Is Nothing Then box.SetValue(target)
                     End If
                 Else
                     result = fi.GetValue(target)
@@ -419,12 +420,11 @@ Invoke:
 End Function
 
 Public Function IsMethod() As Boolean Implements INetMember.IsMethod
-    Return (memberinfo2_.MemberType = MemberTypes.Method)
+    Return (memberinfo_.MemberType = MemberTypes.Method)
 End Function
 
 Public Function ParamterNetType(ByVal Index As Short) As INetType Implements INetMember.ParamterNetType
-    Dim t As Type = GetParameterType(Index)
-    Return factory_.FindOrCreateNetType(t, resulttypemap_)
+    Return factory_.FindOrCreateNetType(GetParameterType(Index), resulttypemap_)
 End Function
 
 Private Function GetParameterType(ByVal Index As Short) As Type
@@ -433,13 +433,13 @@ Private Function GetParameterType(ByVal Index As Short) As Type
     ' This skips the extension's instance parameter, so Index counts script arguments only.
     If extension_ Then Index += 1S
 
-    Select Case memberinfo2_.MemberType
+    Select Case memberinfo_.MemberType
         Case MemberTypes.Constructor
-            pis = CType(memberinfo2_, ConstructorInfo).GetParameters
+            pis = CType(memberinfo_, ConstructorInfo).GetParameters
         Case MemberTypes.Method
-            pis = CType(memberinfo2_, MethodInfo).GetParameters
+            pis = CType(memberinfo_, MethodInfo).GetParameters
         Case MemberTypes.Property
-            Dim pi As System.Reflection.PropertyInfo = CType(memberinfo2_, PropertyInfo)
+            Dim pi As System.Reflection.PropertyInfo = CType(memberinfo_, PropertyInfo)
             Dim mi As System.Reflection.MethodInfo = pi.GetSetMethod
 
             ' The setter is preferred because its parameter list includes the value. The getter is
@@ -462,7 +462,7 @@ Private Function GetParameterType(ByVal Index As Short) As Type
             Else
                 ' Past the last parameter of a param-array member, the array parameter's own type
                 ' is returned.
-                If NetType.IsParamArray(memberinfo2_) Then
+                If NetType.IsParamArray(memberinfo_) Then
                     Return pis(pis.Length - 1).ParameterType
                 End If
             End If

@@ -90,7 +90,7 @@ Public Class NetType
       MemberName = ""
     End If
     Dim bf As BindingFlags
-    If (InvokeKind And 32) <> 0 Then ' VBStatic
+    If (InvokeKind And _VbMember.VbStatic) <> 0 Then
       If MemberName = "" Then ' Creator
         bf = BindingFlags.CreateInstance
       Else
@@ -129,11 +129,11 @@ Public Class NetType
     If Not typemap Is Nothing Then
       Dim ti As Type = memberinfo.DeclaringType
       Dim deprox As Type = NetType.Deproxy(ti, typemap)
-      Dim pi As MemberInfo() = ti.GetMember(memberinfo.Name)
-      Dim di As MemberInfo() = deprox.GetMember(memberinfo.Name)
-      For i As Integer = 0 To UBound(pi)
-        If pi(i) Is memberinfo Then
-          memberinfo = di(i)
+      Dim proxymembers As MemberInfo() = ti.GetMember(memberinfo.Name)
+      Dim deproxmembers As MemberInfo() = deprox.GetMember(memberinfo.Name)
+      For i As Integer = 0 To UBound(proxymembers)
+        If proxymembers(i) Is memberinfo Then
+          memberinfo = deproxmembers(i)
           Exit For
         End If
       Next
@@ -455,9 +455,9 @@ Public Class NetType
     ' every argument after values(0). Then Util.SetOp_ combines the result with values(0). Finally
     ' the result is stored back with a Let (kind 2) that takes the indices, then the combined value,
     ' as every Let does. Example: values {rhs, i} gives opvals {i} and the Let gets {i, result}.
-    If (Not dynamic_prop_get) AndAlso ((InvokeKind And &HF) > 2) Then
+    If (Not dynamic_prop_get) AndAlso ((InvokeKind And &HF) > _VbMember.VbLet) Then
       ' The inner call uses kind 1, so it cannot re-enter this branch.
-      Dim invokekind1 As Short = (InvokeKind And &HFFF0) Or 1
+      Dim getkind As Short = (InvokeKind And &HFFF0) Or _VbMember.VbGet
       Dim opvals(-1) As Object
       If values.Length > 1 Then
         ReDim opvals(UBound(values) - 1)
@@ -465,10 +465,10 @@ Public Class NetType
           opvals(i) = values(i + 1)
         Next
       End If
-      Dim hint1 As Integer = 0
-      Dim opret As Object = InvokeMember_(Target, Context, MemberName, invokekind1, opvals, Names, hint1)
+      Dim gethint As Integer = 0
+      Dim opret As Object = InvokeMember_(Target, Context, MemberName, getkind, opvals, Names, gethint)
       Util.SetOp_(InvokeKind And 15, opret, values(0))
-      Return InvokeMember_(Target, Context, MemberName, (InvokeKind And &HFFF0) Or 2, opvals.Concat({opret}).ToArray(), Names, Hint)
+      Return InvokeMember_(Target, Context, MemberName, (InvokeKind And &HFFF0) Or _VbMember.VbLet, opvals.Concat({opret}).ToArray(), Names, Hint)
     End If
     Dim exception As Exception = Nothing
     Dim returnval As Object = Nothing
@@ -502,13 +502,13 @@ Public Class NetType
       Dim type As Type = deproxiedtype_
       Dim bf As BindingFlags = CalcBindingFlags(MemberName, InvokeKind)
       If (bf And BindingFlags.CreateInstance) <> 0 Then
-        Dim t2 As Type = NetContext.GetCoClassImplementation(type)
-        If Not t2 Is Nothing Then
-          type = t2
+        Dim coclasstype As Type = NetContext.GetCoClassImplementation(type)
+        If Not coclasstype Is Nothing Then
+          type = coclasstype
         End If
       End If
       ' Instance calls on Nothing fail here, before any reflection lookup.
-      If (InvokeKind And &H20) = 0 AndAlso Target Is Nothing Then
+      If (InvokeKind And _VbMember.VbStatic) = 0 AndAlso Target Is Nothing Then
         Throw New NullReferenceException()
       End If
       If (InvokeKind And _VbMember.VbConst) <> 0 AndAlso
@@ -563,11 +563,11 @@ Public Class NetType
               ' A value type receiver is invoked through its box, so the call works on that boxed
               ' instance.
               If type.IsValueType AndAlso Not Target Is Nothing Then
-                Dim t1 As ValueType = CType(Target, ValueType)
-                returnval = type.InvokeMember(MemberName, bf, binder, t1, values, pms, Nothing, Names)
+                Dim valuebox As ValueType = CType(Target, ValueType)
+                returnval = type.InvokeMember(MemberName, bf, binder, valuebox, values, pms, Nothing, Names)
                 exception = Nothing
                 mmexception = Nothing
-                Target = t1
+                Target = valuebox
               Else
                 ' The following will insure that we are invoking on a type
                 ' compatible to the one we are calling on.
@@ -629,13 +629,13 @@ Public Class NetType
                                                                  BindingFlags.OptionalParamBinding
                 Try
                   Target = TryComCast(Target, type)
-                  Dim t As Object = type.InvokeMember(MemberName, getflags, binder, Target, Nothing, Nothing, Nothing, Nothing)
+                  Dim fetched As Object = type.InvokeMember(MemberName, getflags, binder, Target, Nothing, Nothing, Nothing, Nothing)
                   Try
-                    array_ = TryCast(t, Array)
+                    array_ = TryCast(fetched, Array)
                     If array_ Is Nothing Then
-                      Dim nexttype As Type = t.[GetType]()
+                      Dim nexttype As Type = fetched.[GetType]()
                       Dim nextbinder As _Binder = New _Binder(factory_, nexttype, typemap_)
-                      returnval = nexttype.InvokeMember("", bf, nextbinder, t, values, pms, Nothing, Names)
+                      returnval = nexttype.InvokeMember("", bf, nextbinder, fetched, values, pms, Nothing, Names)
                       exception = Nothing
                       mmexception = Nothing
                     End If
@@ -693,10 +693,10 @@ Public Class NetType
           ' Class members come through FlattenHierarchy, so only interfaces and COM objects widen
           ' the search to their base interfaces. COM event interfaces are skipped.
           If type.IsInterface OrElse type.IsCOMObject Then
-            For Each type1 As Type In type.GetInterfaces()
-              If type1.IsVisible AndAlso
-                  Not IsComEventInterface(type1) Then
-                typestack.Enqueue(type1)
+            For Each iface As Type In type.GetInterfaces()
+              If iface.IsVisible AndAlso
+                  Not IsComEventInterface(iface) Then
+                typestack.Enqueue(iface)
               End If
             Next
           End If
@@ -775,8 +775,8 @@ Public Class NetType
                          values(i - 1), mi.GetParameters()(i).DefaultValue)
           Next
           Dim bmflags As BindingFlags = BindingFlags.IgnoreCase Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.InvokeMethod Or BindingFlags.GetField Or BindingFlags.GetProperty
-          Dim typ1 As Type = mi.GetParameters()(0).ParameterType
-          Dim binder As Binder = New _Binder(factory_, typ1, typemap_)
+          Dim extendedtype As Type = mi.GetParameters()(0).ParameterType
+          Dim binder As Binder = New _Binder(factory_, extendedtype, typemap_)
           Try
             returnval = mi.Invoke(Nothing, bmflags, binder, args, Nothing)
             exception = Nothing
@@ -972,9 +972,9 @@ Public Class NetType
       End If
       If (bf And BindingFlags.CreateInstance) <> 0 Then
         bf = bf Or BindingFlags.Public Or BindingFlags.Instance
-        Dim t2 As Type = NetContext.GetCoClassImplementation(type)
-        If Not t2 Is Nothing Then
-          type = t2
+        Dim coclasstype As Type = NetContext.GetCoClassImplementation(type)
+        If Not coclasstype Is Nothing Then
+          type = coclasstype
         End If
       End If
       If (bf And (BindingFlags.SetField Or BindingFlags.SetProperty)) <> 0 Then
@@ -1070,7 +1070,7 @@ Public Class NetType
         ElseIf Not skipnoparam Then
           Dim return_type As Type = Nothing
           ' For obj.Member(args), a no-parameter member is resolved first, and its return type is
-          ' then searched for a default member that takes the arguments. MemberInfo1 records that
+          ' then searched for a default member that takes the arguments. NoParamMember records that
           ' hop.
           Dim no_param As MemberInfo = factory_.NoParamMember(t, typemap_, bf,
                                                               MemberName, return_type)
@@ -1079,7 +1079,7 @@ Public Class NetType
               Validate(return_type, "", bf, search.Types, Nothing, Names, InvokeKind, LateBound)
             If LateBound Then Return Nothing
             If Not netmember Is Nothing Then
-              netmember.MemberInfo1 = no_param
+              netmember.NoParamMember = no_param
               Return netmember
             End If
           End If
@@ -1088,9 +1088,9 @@ Public Class NetType
       '
       ' Now add the interfaces to the end of the queue.
       If t.IsInterface Then
-        For Each interface1 As Type In t.GetInterfaces()
-          If interface1.IsVisible AndAlso Not IsComEventInterface(interface1) Then
-            typestack.Enqueue(interface1)
+        For Each iface As Type In t.GetInterfaces()
+          If iface.IsVisible AndAlso Not IsComEventInterface(iface) Then
+            typestack.Enqueue(iface)
           End If
         Next
       End If
@@ -1234,11 +1234,9 @@ Public Class NetType
         End If
         Return factory_.CreateBox(ConvertValue(factory_, boxval, t, typemap_))
       Case 1
-        Dim co As Object = factory_.Cast(boxval, deproxiedtype_, typemap_, type, True)
-        Return factory_.CreateBox(co)
+        Return factory_.CreateBox(factory_.Cast(boxval, deproxiedtype_, typemap_, type, True))
       Case 2
-        Dim co As Object = factory_.Cast(boxval, deproxiedtype_, typemap_, type, False)
-        Return factory_.CreateBox(co)
+        Return factory_.CreateBox(factory_.Cast(boxval, deproxiedtype_, typemap_, type, False))
       Case Else
         Return Nothing
     End Select
@@ -1254,8 +1252,8 @@ Public Class NetType
       ' Copies min(old, new) elements by index tuple, starting from all zeros, with dimension 0
       ' changing fastest. Example: length 5 resized to 3 copies indices 0 to 2.
       Dim length As Integer = na.Length
-      Dim length1 As Integer = oa.Length
-      If length1 < length Then length = length1
+      Dim oldlength As Integer = oa.Length
+      If oldlength < length Then length = oldlength
       Dim indices(oa.Rank - 1) As Integer
       For k As Integer = 1 To length
         na.SetValue(oa.GetValue(indices), indices)
@@ -1313,11 +1311,11 @@ Public Class NetType
     ' Falls back to the first visible interface that declares the event. A missing event returns a
     ' box holding Nothing.
     If ei Is Nothing Then
-      For Each interface1 As Type In type_.GetInterfaces()
-        If Not interface1.IsVisible Then
+      For Each iface As Type In type_.GetInterfaces()
+        If Not iface.IsVisible Then
           Continue For
         End If
-        ei = interface1.GetEvent(EventName, bf)
+        ei = iface.GetEvent(EventName, bf)
         If Not ei Is Nothing Then
           Exit For
         End If
@@ -1568,20 +1566,20 @@ Public Class NetType
         Return Nothing
     End Select
     Dim other = CType(NetType, NetType).type_
-    Dim n = 0
-    Dim net As NetType = Nothing
+    Dim best_score = 0
+    Dim best_net As NetType = Nothing
     Dim best_mi As MethodInfo = Nothing
     For Each mi As MethodInfo In type_.GetMethods(
         BindingFlags.Static Or BindingFlags.Public Or BindingFlags.InvokeMethod)
       If mi.IsSpecialName AndAlso mi.Name = opname Then
         Dim pis = mi.GetParameters()
         If pis.Length = 2 Then
-          Dim x = CalcScore(pis, type_, other)
+          Dim score = CalcScore(pis, type_, other)
           ' A strict > means ties keep the first candidate, so this type's operators win over the
           ' other type's. A score of 0 is never chosen.
-          If x > n Then
-            n = x
-            net = Me
+          If score > best_score Then
+            best_score = score
+            best_net = Me
             best_mi = mi
           End If
         End If
@@ -1592,10 +1590,10 @@ Public Class NetType
       If mi.IsSpecialName AndAlso mi.Name = opname Then
         Dim pis = mi.GetParameters()
         If pis.Length = 2 Then
-          Dim x = CalcScore(pis, type_, other)
-          If x > n Then
-            n = x
-            net = CType(NetType, NetType)
+          Dim score = CalcScore(pis, type_, other)
+          If score > best_score Then
+            best_score = score
+            best_net = CType(NetType, NetType)
             best_mi = mi
           End If
         End If
@@ -1605,8 +1603,7 @@ Public Class NetType
       Return Nothing
     End If
     ' The member is bound to whichever type declared the winning operator.
-    Dim netmember As New NetMember(factory_, net.type_, net.typemap_, best_mi, False)
-    Return netmember
+    Return New NetMember(factory_, best_net.type_, best_net.typemap_, best_mi, False)
   End Function
 
   Public Function GetGenericArgumentType(Index As Integer) As INetType Implements INetType.GetGenericArgumentType
