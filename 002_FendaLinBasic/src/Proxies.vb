@@ -12,7 +12,7 @@ Public Class ComProxy
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ' Dispose is forwarded by name to the component, and its result is discarded.
-        Dim rc = CallMethod(obj_, "Dispose", False, New Object() {})
+        CallMethod(obj_, "Dispose", False, New Object() {})
     End Sub
 
     Private Sub New(factory As NetFactory, punk As IntPtr, type As Type, vt As Integer)

@@ -46,8 +46,8 @@ Public Class NetDllName
         entrypoint_ = EntryPoint
         debug_ = debug
         codeid_ = codeid
-        Dim pythonStr As String = ""
-        pythonStr = "60"
+        Dim hashsuffix As String = ""
+        hashsuffix = "60"
         ' Only the project path is separated by a line break. The rest are joined directly, so any
         ' change to an input, its text form or the "60" suffix gives a new name, and earlier
         ' compiled libraries no longer match.
@@ -55,7 +55,7 @@ Public Class NetDllName
                            references_ + _
                            wwversion_ + _
                            entrypoint_ + _
-                           CStr(debug_) + pythonStr)
+                           CStr(debug_) + hashsuffix)
     End Sub
 
     Public Function DllName() As String Implements INetDllName.DllName

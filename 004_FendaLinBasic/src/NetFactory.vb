@@ -76,13 +76,13 @@ Public Class NetFactory
   End Function
 
   Private Sub DoEvents()
-    ' Static locals in an instance method are per instance. isnet is cleared before the lookup, so
-    ' the WinForms lookup is never retried.
-    Static isnet As Boolean = True
+    ' Static locals in an instance method are per instance. needlookup is cleared before the lookup,
+    ' so the WinForms lookup is never retried.
+    Static needlookup As Boolean = True
     Static doeventsmethod As Reflection.MethodInfo = Nothing
 
-    If isnet Then
-      isnet = False
+    If needlookup Then
+      needlookup = False
       Dim wfass = Assembly.Load("System.Windows.Forms")
       If wfass IsNot Nothing Then
         Dim apptype = wfass.GetType("System.Windows.Forms.Application")
@@ -250,11 +250,11 @@ Public Class NetFactory
   ''' wrapping, then COM casts. A non-COM value that is not assignable either throws
   ''' InvalidCastException or returns Nothing.
   ''' </summary>
-  Friend Overloads Function Cast(ByVal value As Object, ByVal t As Type, ByVal typemap() As Integer, ByVal t1 As Type, ByVal ThrowError As Boolean) As Object
-    If Not IsTypeAllowed(t1) Then
-      Throw New Exception(String.Format("Type {0} is not allowed.", t1.FullName))
+  Friend Overloads Function Cast(ByVal value As Object, ByVal t As Type, ByVal typemap() As Integer, ByVal sourcetype As Type, ByVal ThrowError As Boolean) As Object
+    If Not IsTypeAllowed(sourcetype) Then
+      Throw New Exception(String.Format("Type {0} is not allowed.", sourcetype.FullName))
     End If
-    If NetType.IsAssignableFrom(t, t1) Then
+    If NetType.IsAssignableFrom(t, sourcetype) Then
       Return value
     End If
     If NetType.IsDelegate(t) Then
@@ -270,7 +270,7 @@ Public Class NetFactory
         End If
       End If
     End If
-    If t1.IsCOMObject Then
+    If sourcetype.IsCOMObject Then
       ' COM values are cast to an interface, so for a class target the first interface it
       ' implements is used.
       If Not t.IsInterface Then
@@ -468,16 +468,16 @@ Public Class NetFactory
     Else
       subdir &= ".999999"
     End If
-    Dim vix = subdir.Split("."c)
-    For ix = 0 To vix.Length - 1
-      vix(ix) = Right("00000" & vix(ix), 6)
+    Dim fields = subdir.Split("."c)
+    For ix = 0 To fields.Length - 1
+      fields(ix) = Right("00000" & fields(ix), 6)
     Next
-    Return String.Join("."c, vix)
+    Return String.Join("."c, fields)
   End Function
 
   Friend Function IsDynamicAllowed(ByVal type As Type, ByVal name As String) As Boolean
     Initialize()
-    Return IsDynamicAllowed__(type, name)
+    Return AllowDynamic(type, name)
   End Function
 
   Friend Function IsBuiltinAllowed(ByVal name As String) As Boolean
@@ -710,10 +710,10 @@ Public Class NetFactory
           mi = t.GetMethod(MemberName, bf, binder, ts, Nothing)
         Catch ex As AmbiguousMatchException
           ' On ambiguity, the search is retried with only members declared on t.
-          Dim bf2 = bf And (Not BindingFlags.FlattenHierarchy)
-          bf2 = bf2 Or BindingFlags.DeclaredOnly
+          Dim declaredflags = bf And (Not BindingFlags.FlattenHierarchy)
+          declaredflags = declaredflags Or BindingFlags.DeclaredOnly
           Try
-            mi = t.GetMethod(MemberName, bf2, binder, ts, Nothing)
+            mi = t.GetMethod(MemberName, declaredflags, binder, ts, Nothing)
           Catch
           End Try
         Catch
@@ -730,10 +730,10 @@ Public Class NetFactory
       Try
         fi = t.GetField(MemberName, bf)
       Catch ex As AmbiguousMatchException
-        Dim bf2 = bf And (Not BindingFlags.FlattenHierarchy)
-        bf2 = bf2 Or BindingFlags.DeclaredOnly
+        Dim declaredflags = bf And (Not BindingFlags.FlattenHierarchy)
+        declaredflags = declaredflags Or BindingFlags.DeclaredOnly
         Try
-          fi = t.GetField(MemberName, bf2)
+          fi = t.GetField(MemberName, declaredflags)
         Catch
         End Try
       Catch
@@ -745,10 +745,10 @@ Public Class NetFactory
       Try
         pi = t.GetProperty(MemberName, bf, binder, Nothing, ts, Nothing)
       Catch ex As AmbiguousMatchException
-        Dim bf2 = bf And (Not BindingFlags.FlattenHierarchy)
-        bf2 = bf2 Or BindingFlags.DeclaredOnly
+        Dim declaredflags = bf And (Not BindingFlags.FlattenHierarchy)
+        declaredflags = declaredflags Or BindingFlags.DeclaredOnly
         Try
-          pi = t.GetProperty(MemberName, bf2, binder, Nothing, ts, Nothing)
+          pi = t.GetProperty(MemberName, declaredflags, binder, Nothing, ts, Nothing)
         Catch ex2 As AmbiguousMatchException
           If pi Is Nothing AndAlso ts.Length = 0 Then
             ' Can occur with override of IndexOf(Object), failing with IndexOf()
@@ -1191,7 +1191,7 @@ Public Class NetFactory
     Select Case memberInfo.MemberType
       Case MemberTypes.Constructor
         Dim ctor = DirectCast(memberInfo, ConstructorInfo)
-        If Not AllowMemberHelper2(ctor.GetParameters()) Then
+        If Not AllowParameters(ctor.GetParameters()) Then
           Return False
         End If
       Case MemberTypes.Method
@@ -1199,7 +1199,7 @@ Public Class NetFactory
         If Not IsTypeAllowed(method.ReturnType) Then
           Return False
         End If
-        If Not AllowMemberHelper2(method.GetParameters()) Then
+        If Not AllowParameters(method.GetParameters()) Then
           Return False
         End If
       Case MemberTypes.Field
@@ -1229,7 +1229,7 @@ Public Class NetFactory
     Return AllowMemberHelper(memberInfo.DeclaringType(), memberInfo)
   End Function
 
-  Private Function AllowMemberHelper2(ByVal pis() As ParameterInfo) As Boolean
+  Private Function AllowParameters(ByVal pis() As ParameterInfo) As Boolean
     If pis IsNot Nothing Then
       For Each pi In pis
         Dim pt = pi.ParameterType()
@@ -1273,7 +1273,7 @@ Public Class NetFactory
     If allowedtypes_.TryGetValue(type, allowed) Then
       Return allowed
     End If
-    allowed = AllowTypeHelper2(type)
+    allowed = AllowTypeUncached(type)
     ' Results are cached until ClearCaches, including results worked out while another type was
     ' provisionally allowed.
     allowedtypes_.Add(type, allowed)
@@ -1284,7 +1284,7 @@ Public Class NetFactory
   ''' Generic parameters are never allowed. A closed generic type needs every argument allowed when
   ''' its definition is, and must still carry the scriptable marker itself.
   ''' </summary>
-  Private Function AllowTypeHelper2(ByVal type As Type) As Boolean
+  Private Function AllowTypeUncached(ByVal type As Type) As Boolean
     If type.IsGenericParameter Then
       Return False
     End If
@@ -1298,7 +1298,7 @@ Public Class NetFactory
     Return IsScriptable(type)
   End Function
 
-  Private Function IsDynamicAllowed__(ByVal type As Type, ByVal name As String) As Boolean
+  Private Function AllowDynamic(ByVal type As Type, ByVal name As String) As Boolean
     If isdynamicallowed_ IsNot Nothing Then
       Return isdynamicallowed_(type, name)
     End If
