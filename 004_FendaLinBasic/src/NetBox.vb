@@ -627,8 +627,7 @@ Public Class NetBox
             Throw New Exception("Dynamic method call not allowed.")
         End If
 
-        Dim obj As Object = CallByName(Me.value_, FieldName, CallType.Get)
-        Return factory_.CreateBox(obj)
+        Return factory_.CreateBox(CallByName(Me.value_, FieldName, CallType.Get))
     End Function
 
     ''' <summary>

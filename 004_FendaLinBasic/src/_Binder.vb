@@ -3,7 +3,7 @@ Imports System.Reflection
 
 ''' <summary>
 ''' The binder handed to reflection for early- and late-bound calls. Overloads are chosen by the
-''' scores of _SearchCriteria.Match__, the best strictly higher score winning; on an equal score a
+''' scores of _SearchCriteria.ScoreMember, the best strictly higher score winning; on an equal score a
 ''' non-generic method beats a generic one, and any other tie is an AmbiguousMatchException.
 ''' Arguments are converted as NetType.BoxCast converts them. When type is built on _TypeProxyN
 ''' types, members and argument types are deproxied through typemap before they are scored.
@@ -169,7 +169,7 @@ Friend Class _Binder
   End Function
 
   ''' <summary>
-  ''' The member with the best Match__ score for types, or Nothing when none scores. generics
+  ''' The member with the best ScoreMember score for types, or Nothing when none scores. generics
   ''' returns the inferred type arguments when the winner is a generic method definition.
   ''' </summary>
   Private Function Best(ByVal match() As MemberInfo, ByVal types() As Type, ByVal noparams As Boolean, _
@@ -189,7 +189,7 @@ Friend Class _Binder
       End If
       Dim score As Integer
       Try
-        score = _SearchCriteria.Match__(scored, types, gts)
+        score = _SearchCriteria.ScoreMember(scored, types, gts)
       Catch ex As ArgumentException
         ' MakeGenericMethod refuses type arguments that break the method's constraints.
         Continue For

@@ -24,8 +24,8 @@ Friend Class _Reference
         If location_ <> "" Then
             ' The trusted platform list is joined by the path separator. Appending a separator and
             ' dropping empty entries gives an empty list when the data is Nothing.
-            For Each s As Object In (AppContext.GetData("TRUSTED_PLATFORM_ASSEMBLIES") & Path.PathSeparator).Split(New Char() {Path.PathSeparator}, StringSplitOptions.RemoveEmptyEntries)
-                If String.Compare(CStr(s), location_, ignoreCase:=True) = 0 Then
+            For Each s As String In (AppContext.GetData("TRUSTED_PLATFORM_ASSEMBLIES") & Path.PathSeparator).Split(New Char() {Path.PathSeparator}, StringSplitOptions.RemoveEmptyEntries)
+                If String.Compare(s, location_, ignoreCase:=True) = 0 Then
                     gac_ = True
                     Exit For
                 End If
@@ -101,51 +101,51 @@ Friend Class _Reference
     ''' </summary>
     Public Sub FindMember(ByVal Name As String, ByVal ImportPrefixs As List(Of String), ByRef t As Type)
         If Not assembly_ Is Nothing Then
-            ' InStr is 1-based: "Math:Abs" gives 5, so type1 is "Math" and member1 is "Abs".
+            ' InStr is 1-based: "Math:Abs" gives 5, so typepart is "Math" and memberpart is "Abs".
             Dim i As Integer = InStr(Name, ":")
-            Dim type1 As String = Left(Name, i - 1)
-            Dim member1 As String = Mid(Name, i + 1)
-            If Not String.IsNullOrEmpty(member1) Then
+            Dim typepart As String = Left(Name, i - 1)
+            Dim memberpart As String = Mid(Name, i + 1)
+            If Not String.IsNullOrEmpty(memberpart) Then
                 For Each importprefix As String In ImportPrefixs
-                    Dim t1 As Type = Nothing
+                    Dim candidate As Type = Nothing
 
                     If Not String.IsNullOrEmpty(importprefix) AndAlso
-                            Not String.IsNullOrEmpty(type1) Then
-                        t1 = FindType(importprefix & "." & type1)
-                        If Not t1 Is Nothing Then
-                            If AnyMember(t1, member1) Then
+                            Not String.IsNullOrEmpty(typepart) Then
+                        candidate = FindType(importprefix & "." & typepart)
+                        If Not candidate Is Nothing Then
+                            If AnyMember(candidate, memberpart) Then
                                 If Not t Is Nothing AndAlso
-                                        Not t1 Is t Then
+                                        Not candidate Is t Then
                                     t = GetType(_AmbiguousType)
                                     Return
                                 End If
-                                t = t1
+                                t = candidate
                             End If
                         End If
                     End If
 
                     ' The display-name scan runs only when the prefixed lookup found no type, not
                     ' when it found a type lacking the member.
-                    If t1 Is Nothing Then
+                    If candidate Is Nothing Then
                         Dim fulltypename As String = importprefix
                         If Not String.IsNullOrEmpty(fulltypename) AndAlso
-                                Not String.IsNullOrEmpty(type1) Then
+                                Not String.IsNullOrEmpty(typepart) Then
                             fulltypename &= "."
                         End If
-                        If Not String.IsNullOrEmpty(type1) Then
-                            fulltypename &= type1
+                        If Not String.IsNullOrEmpty(typepart) Then
+                            fulltypename &= typepart
                         End If
-                        For Each t1 In AllowedTypes()
+                        For Each candidate In AllowedTypes()
                             Dim importdefs As New _ImportDefs("", False)
-                            Dim adjtypename As String = factory_.AdjustedTypeName(t1, Nothing, importdefs, 0, True, True)
+                            Dim adjtypename As String = factory_.AdjustedTypeName(candidate, Nothing, importdefs, 0, True, True)
                             If StrComp(fulltypename, adjtypename, CompareMethod.Text) = 0 Then
-                                If AnyMember(t1, member1) Then
+                                If AnyMember(candidate, memberpart) Then
                                     If Not t Is Nothing AndAlso
-                                            Not t1 Is t Then
+                                            Not candidate Is t Then
                                         t = GetType(_AmbiguousType)
                                         Return
                                     End If
-                                    t = t1
+                                    t = candidate
                                 End If
                             End If
                         Next
@@ -185,14 +185,14 @@ Friend Class _Reference
             Else
                 fulltypename = importprefix & "." & TypeName
             End If
-            Dim t1 As Type = FindType(fulltypename)
-            If Not t1 Is Nothing Then
+            Dim found As Type = FindType(fulltypename)
+            If Not found Is Nothing Then
                 If Not t Is Nothing AndAlso
-                        Not t1 Is t Then
+                        Not found Is t Then
                     t = GetType(_AmbiguousType)
                     Return
                 End If
-                t = t1
+                t = found
             End If
         Next
     End Sub
@@ -337,10 +337,10 @@ Friend Class _Reference
                     Const flags As BindingFlags = BindingFlags.IgnoreCase Or BindingFlags.OptionalParamBinding Or BindingFlags.Static Or BindingFlags.InvokeMethod Or BindingFlags.Public
                     Dim declaringtype As Type = mi.DeclaringType
                     Dim binder As New _Binder(factory_, declaringtype, Nothing)
-                    Dim mi1 As MemberInfo = factory_.FindMember_(declaringtype, Nothing, flags, name, ts, InvokeKind, True)
+                    Dim resolved As MemberInfo = factory_.FindMember_(declaringtype, Nothing, flags, name, ts, InvokeKind, True)
                     ' A closed generic method is compared by its generic definition.
-                    Dim mi2 As MemberInfo = If(Not mi.IsGenericMethod OrElse mi.IsGenericMethodDefinition, mi, mi.GetGenericMethodDefinition())
-                    If mi1 Is mi2 Then
+                    Dim candidatedef As MemberInfo = If(Not mi.IsGenericMethod OrElse mi.IsGenericMethodDefinition, mi, mi.GetGenericMethodDefinition())
+                    If resolved Is candidatedef Then
                         Return mi
                     End If
                 Next
@@ -403,12 +403,12 @@ Friend Class _Reference
         If Not assembly_ Is Nothing Then
             Dim modules As List(Of Type) = GetExtensionModules(findextendcache, type, importprefix)
             If Not modules Is Nothing Then
-                For Each mod1 In modules
+                For Each extmodule In modules
                     Const flags As BindingFlags = BindingFlags.Static Or BindingFlags.Public
-                    For Each mi1 In mod1.GetMethods(flags)
+                    For Each candidate In extmodule.GetMethods(flags)
                         If String.IsNullOrEmpty(name) OrElse
-                                String.Compare(name, mi1.Name, ignoreCase:=True) = 0 Then
-                            Dim mi As MethodInfo = GetExtensionMethod(mi1, type)
+                                String.Compare(name, candidate.Name, ignoreCase:=True) = 0 Then
+                            Dim mi As MethodInfo = GetExtensionMethod(candidate, type)
                             If Not mi Is Nothing Then
                                 methodinfos.Add(mi)
                             End If
@@ -430,32 +430,32 @@ Friend Class _Reference
             Return Nothing
         End If
         Dim key As String = assembly_.FullName & "|" & type.AssemblyQualifiedName & "|" & imp
-        Dim methodinfos As List(Of Type) = Nothing
-        If findextendcache.TryGetValue(key, methodinfos) Then
-            Return methodinfos
+        Dim modules As List(Of Type) = Nothing
+        If findextendcache.TryGetValue(key, modules) Then
+            Return modules
         End If
-        methodinfos = New List(Of Type)
-        Dim mod1 As Type = Nothing
+        modules = New List(Of Type)
+        Dim importedtype As Type = Nothing
         ' An import that names a type limits the search to that type; otherwise every allowed type
         ' under the import is checked.
         If Not String.IsNullOrEmpty(imp) Then
-            mod1 = assembly_.GetType(imp)
+            importedtype = assembly_.GetType(imp)
         End If
-        If Not mod1 Is Nothing Then
-            If IsExtensionModule(mod1, type) AndAlso factory_.IsTypeAllowed(mod1) Then
-                methodinfos.Add(mod1)
+        If Not importedtype Is Nothing Then
+            If IsExtensionModule(importedtype, type) AndAlso factory_.IsTypeAllowed(importedtype) Then
+                modules.Add(importedtype)
             End If
         Else
             For Each tsearch As Type In AllowedTypes()
                 If IsImportedModule(tsearch, imp) Then
                     If IsExtensionModule(tsearch, type) Then
-                        methodinfos.Add(tsearch)
+                        modules.Add(tsearch)
                     End If
                 End If
             Next
         End If
-        findextendcache.Add(key, methodinfos)
-        Return methodinfos
+        findextendcache.Add(key, modules)
+        Return modules
     End Function 'GetExtensionModules
     Public ReadOnly Property FullName() As String
         Get

@@ -119,7 +119,7 @@ Friend Class _SearchCriteria
     ' Only a strictly higher score replaces the best, so among equal scores the first member in
     ' mis wins. A member scoring 0 is never chosen.
     For Each mi In mis
-      score = Match_(mi, Nothing)
+      score = MatchScore(mi, Nothing)
       If score > bestscore Then
         bestscore = score
         bestmi = mi
@@ -129,9 +129,9 @@ Friend Class _SearchCriteria
     If bestmi IsNot Nothing OrElse generictypes_ IsNot Nothing Then Return bestmi
 
     ' Make a copy of the original types (it will be changed as a side-effect
-    ' of Match_())
+    ' of MatchScore())
     pt = Nothing
-    ' The loop below overwrites types_ element by element, and Match_ reads types_, so this copy
+    ' The loop below overwrites types_ element by element, and MatchScore reads types_, so this copy
     ' is what types_ is set back to afterwards.
     ReDim pt(types_.Length - 1)
 
@@ -145,7 +145,7 @@ Friend Class _SearchCriteria
       types_(i) = GetType(Object)
     Next i
     For Each mi In mis
-      score = Match_(mi, Nothing)
+      score = MatchScore(mi, Nothing)
       If score > bestscore Then
         bestscore = score
         bestmi = mi
@@ -159,7 +159,7 @@ Friend Class _SearchCriteria
   End Function
 
   Public Function Match(ByVal mi As MemberInfo, ByVal generictypes() As Type) As Boolean
-    If Match_(mi, generictypes) > 0 Then Return True
+    If MatchScore(mi, generictypes) > 0 Then Return True
 
     ' Tell caller if there was only a parameter mismatch, which could be caused by
     ' an implicit coercion.  In this case, the caller should retry the search
@@ -172,14 +172,14 @@ Friend Class _SearchCriteria
     Return False
   End Function
 
-  Public Function Match_(ByVal mi As MemberInfo, ByVal generictypes() As Type) As Integer
+  Public Function MatchScore(ByVal mi As MemberInfo, ByVal generictypes() As Type) As Integer
     If names_ IsNot Nothing AndAlso names_.Length > 0 Then
       Return 0
     End If
-    Return Match__(mi, types_, generictypes, strictenum_, needparams_)
+    Return ScoreMember(mi, types_, generictypes, strictenum_, needparams_)
   End Function
 
-  Public Shared Function Match__(ByVal mi As MemberInfo, ByVal types() As Type, _
+  Public Shared Function ScoreMember(ByVal mi As MemberInfo, ByVal types() As Type, _
                                  ByVal generictypes() As Type, _
                                  Optional ByVal strictenum As Boolean = False, _
                                  Optional ByVal needparams As Boolean = False) As Integer
@@ -433,8 +433,8 @@ Friend Class _SearchCriteria
     Return 0
   End Function
 
-  Private Shared Function IsUnsigned(ByVal typecodex As TypeCode) As Boolean
-    Select Case typecodex
+  Private Shared Function IsUnsigned(ByVal code As TypeCode) As Boolean
+    Select Case code
       Case TypeCode.Byte, TypeCode.UInt16, TypeCode.UInt32, TypeCode.UInt64
         Return True
 
@@ -593,7 +593,7 @@ Public Class _Debug
 End Class
 
 ''' <summary>
-''' Match__ recognises this type by the literal "FendaLin.Basic._Delegate", so renaming it or
+''' ScoreMember recognises this type by the literal "FendaLin.Basic._Delegate", so renaming it or
 ''' moving it to another namespace silently breaks delegate matching.
 ''' </summary>
 Friend Class _Delegate
@@ -722,11 +722,11 @@ Friend Class _DelegateWrapper
     Return Nothing
   End Function
 
-  Public Function CreateDynamicDelegate(ByVal handlertype_ As Type, ByVal methodinfo_ As System.Reflection.MethodInfo) As [Delegate]
-    Dim returntype As Type = methodinfo_.ReturnType
+  Public Function CreateDynamicDelegate(ByVal handlertype As Type, ByVal invokemethod As System.Reflection.MethodInfo) As [Delegate]
+    Dim returntype As Type = invokemethod.ReturnType
 
     ' Get delegate parameters
-    Dim pis() As ParameterInfo = methodinfo_.GetParameters()
+    Dim pis() As ParameterInfo = invokemethod.GetParameters()
 
     ' The first parameter to the generated function is the _DelegateWrapper, which
     ' is prefixed to the list of delegate parameters.
@@ -814,11 +814,9 @@ Friend Class _DelegateWrapper
     ilg.Emit(Reflection.Emit.OpCodes.Ret)
 
     ' Create delegate instance of handler type
-    Dim d As [Delegate]
     ' Binding Me closes the delegate over this wrapper, filling the extra first parameter, so
     ' the delegate has exactly the handler type's signature.
-    d = dm.CreateDelegate(handlertype_, Me)
-    Return d
+    Return dm.CreateDelegate(handlertype, Me)
   End Function
 
 
@@ -851,21 +849,21 @@ Friend Class _DelegateWrapper
     End If
 
     ' Synchronized cross thread invocation
-    Using ewh As New System.Threading.EventWaitHandle(False, System.Threading.EventResetMode.ManualReset)
+    Using ewhstarted As New System.Threading.EventWaitHandle(False, System.Threading.EventResetMode.ManualReset)
 
-      Using evh2 As New System.Threading.EventWaitHandle(False, System.Threading.EventResetMode.ManualReset)
+      Using ewhcompleted As New System.Threading.EventWaitHandle(False, System.Threading.EventResetMode.ManualReset)
         Dim pe As _PendingEvent
-        pe = factory_.EnqueueEvent(threadid_, Me, Args, ewh, evh2)
+        pe = factory_.EnqueueEvent(threadid_, Me, Args, ewhstarted, ewhcompleted)
 
         ' Wait at most one second for the invocation to start.
         ' If it hasn't started by then, abort it.
-        If Not ewh.WaitOne(1000) Then
-          ' An aborted event never runs, so nothing would signal evh2.
+        If Not ewhstarted.WaitOne(1000) Then
+          ' An aborted event never runs, so nothing would signal ewhcompleted.
           pe.Abort()
           Return Nothing
         End If
 
-        evh2.WaitOne()
+        ewhcompleted.WaitOne()
         Return pe.InvokeCompleted(Args)
       End Using
     End Using
