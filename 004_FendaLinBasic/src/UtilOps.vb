@@ -212,8 +212,8 @@ Friend Module Util
 
   ''' <summary>
   ''' Combines target with value for a late-bound compound assignment (target op= value). The
-  ''' kind is the low nibble of InvokeKind, and every kind above VbLet (2) comes here. Reading
-  ''' taken: kind - 3 is the assign opnum of NetBox.ExecAssignOp, which does the work, so 3 +=,
+  ''' kind is the low nibble of InvokeKind, and every kind above VbLet (2) comes here;
+  ''' kind - 3 is the assign opnum of NetBox.ExecAssignOp, which does the work, so 3 +=,
   ''' 4 -=, 5 *=, 6 /=, 7 \=, 8 ^=, 9 &lt;&lt;=, 10 &gt;&gt;=, 11 &amp;=. Any other kind throws.
   ''' </summary>
   Sub SetOp_(op As Integer, ByRef target As Object, value As Object)

@@ -1,9 +1,9 @@
 ''' <summary>
-''' Jobs 8, 9, 11 and 12 as far as _Binder carries them: early binding (Validate, then
-''' INetMember.InvokeMember), late binding (INetType.InvokeMember) and argument conversion.
+''' What _Binder carries: early binding (Validate, then INetMember.InvokeMember), late binding
+''' (INetType.InvokeMember) and argument conversion.
 ''' </summary>
 Public Class BinderTests
-  Private Const VbMethod As Short = 0, VbGet As Short = 1, VbLet As Short = 2, VbStatic As Short = &H20
+  Private Const VbMethod As Short = _VbMember.VbMethod, VbGet As Short = _VbMember.VbGet, VbLet As Short = _VbMember.VbLet, VbStatic As Short = _VbMember.VbStatic
 
   Private Shared Function Validate(host As TestHost, t As INetType, name As String, kind As Short, ParamArray types() As INetType) As INetMember
     Dim latebound As Boolean

@@ -1,6 +1,6 @@
 ''' <summary>
-''' Job 18 (compiled script libraries) and job 19 (Debug to the host's debug window), through
-''' INetFactory and INetDllName as the host uses them.
+''' Compiled script libraries and Debug to the host's debug window, through INetFactory and
+''' INetDllName as the host uses them.
 ''' </summary>
 Public Class CompileTests
   Private Const Main As String =

@@ -1,11 +1,11 @@
 ''' <summary>
-''' Job 14: dynamic objects made by the factory and reached through boxes, as the host reaches them.
+''' Dynamic objects made by the factory and reached through boxes, as the host reaches them.
 ''' </summary>
 Public Class DynamicTests
-  Private ReadOnly h As New TestHost()
+  Private ReadOnly host_ As New TestHost()
 
   Private Function Dyn(names As String, ParamArray values() As Object) As NetBox
-    Return DirectCast(h.Factory.CreateDynamic(names, values.Select(Function(v) h.Box(v)).ToArray()), NetBox)
+    Return DirectCast(host_.Factory.CreateDynamic(names, values.Select(Function(v) host_.Box(v)).ToArray()), NetBox)
   End Function
 
   <Fact>
@@ -13,7 +13,7 @@ Public Class DynamicTests
     Dim d = Dyn("X Y", 1, 2)
     Assert.True(d.IsDynamic())
     Assert.Equal(1, d.GetDynamicField("x").GetValueRaw())
-    d.SetDynamicField("y", h.Box(5))
+    d.SetDynamicField("y", host_.Box(5))
     Assert.Equal(5, d.GetDynamicField("Y").GetValueRaw())
     Assert.Equal("X" & vbCrLf & "Y" & vbCrLf, d.GetDynamicNames())
   End Sub
@@ -34,10 +34,10 @@ Public Class DynamicTests
   <Fact>
   Public Sub GetDynamic_Dictionary_IsAView()
     Dim dic As New Dictionary(Of String, Object) From {{"Name", "a"}}
-    Dim d = DirectCast(DirectCast(h.Box(dic), NetBox).GetDynamic(), NetBox)
+    Dim d = DirectCast(DirectCast(host_.Box(dic), NetBox).GetDynamic(), NetBox)
     dic("Name") = "b"
     Assert.Equal(Of Object)("b", d.GetDynamicField("name").GetValueRaw())
-    d.SetDynamicField("NAME", h.Box("c"))
+    d.SetDynamicField("NAME", host_.Box("c"))
     Assert.Equal(Of Object)("c", dic("Name"))
     Assert.Single(dic)
   End Sub
@@ -47,10 +47,10 @@ Public Class DynamicTests
     Dim d = Dyn("X Y", 1, 2)
     Dim t = d.GetNetType()
     Dim late As Boolean
-    Assert.Null(t.Validate(h.Context, "Y", _VbMember.VbGet, Nothing, Nothing, Nothing, 0, late))
+    Assert.Null(t.Validate(host_.Context, "Y", _VbMember.VbGet, Nothing, Nothing, Nothing, 0, late))
     Assert.True(late)
     Dim hint As Integer, ex As INetBox = Nothing
-    Dim r = t.InvokeMember(d, h.Context, "y", _VbMember.VbGet Or _VbMember.NetDynamic, Nothing, Nothing, hint, ex)
+    Dim r = t.InvokeMember(d, host_.Context, "y", _VbMember.VbGet Or _VbMember.NetDynamic, Nothing, Nothing, hint, ex)
     Assert.Null(ex)
     Assert.Equal(2, r.GetValueRaw())
   End Sub

@@ -92,11 +92,11 @@ Public Class EventTests
 
       comp.Dispose()
 
-      Dim call1 = Assert.Single(host.Callback.Invocations)
-      Assert.Equal(sd.Ptr, call1.Pointer)
-      Assert.True(call1.IsAnEvent)
-      Assert.Same(comp, call1.Args(0).GetValueRaw())
-      Assert.Same(EventArgs.Empty, call1.Args(1).GetValueRaw())
+      Dim invocation = Assert.Single(host.Callback.Invocations)
+      Assert.Equal(sd.Ptr, invocation.Pointer)
+      Assert.True(invocation.IsAnEvent)
+      Assert.Same(comp, invocation.Args(0).GetValueRaw())
+      Assert.Same(EventArgs.Empty, invocation.Args(1).GetValueRaw())
 
       delegates.ReleaseNetDelegates()
       Assert.Equal(0, sd.RefCount)
@@ -149,7 +149,7 @@ Public Class EventTests
     Using sd As New ScriptDelegate()
       Dim delegates As INetBox = Nothing
       Dim wrapper = host.Resolve("System.Action`1[System.Int32]").ManageNetDelegates(delegates, sd.Ptr, Nothing)
-      Dim f = DirectCast(CObj(wrapper.GetValueRaw()).GetDelegate(), Action(Of Integer))
+      Dim f = DirectCast(wrapper.GetValueRaw().GetDelegate(), Action(Of Integer))
       Dim caller = Task.Run(Sub() f(3))
       Assert.True(caller.Wait(10000))
       Assert.Empty(host.Callback.Invocations)

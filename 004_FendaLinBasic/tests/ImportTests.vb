@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 5, 6, 7 and 17 through the import set: type lookups under imports, names shortened by
+''' The import set: type lookups under imports, names shortened by
 ''' imports, NetNames listings and the GAC list, through a context made as the host makes it.
 ''' </summary>
 Public Class ImportTests

@@ -1,7 +1,7 @@
 Imports System.Text
 
 ''' <summary>
-''' Job 10: the operators the script applies to boxed .NET values, and user-defined operators
+''' The operators the script applies to boxed .NET values, and user-defined operators
 ''' picked by ValidateDyadicOp.
 ''' </summary>
 Public Class OperatorTests
@@ -17,12 +17,12 @@ Public Class OperatorTests
 
   <Fact>
   Public Sub ExecDyadicOp_AppliesVisualBasicOperators()
-    Assert.Equal(Of Object)(3, Dyadic(7, 3, 2))
-    Assert.Equal(Of Object)(1024.0, Dyadic(2, 0, 10))
-    Assert.Equal(Of Object)("ab3", Dyadic("ab", 20, 3))
-    Assert.Equal(Of Object)(True, Dyadic("abc", 23, "a*"))
+    Assert.Equal(Of Object)(3, Dyadic(7, _OpCode.intdivide, 2))
+    Assert.Equal(Of Object)(1024.0, Dyadic(2, _OpCode.ExpOp, 10))
+    Assert.Equal(Of Object)("ab3", Dyadic("ab", _OpCode.concat, 3))
+    Assert.Equal(Of Object)(True, Dyadic("abc", _OpCode.Like, "a*"))
     ' Binary text comparison: "B" (66) sorts before "a" (97).
-    Assert.Equal(Of Object)(True, Dyadic("B", 9, "a"))
+    Assert.Equal(Of Object)(True, Dyadic("B", _OpCode.lt, "a"))
   End Sub
 
   <Fact>
@@ -35,8 +35,8 @@ Public Class OperatorTests
 
   <Fact>
   Public Sub ExecBooleanOp_RefusesOpnumOutsideItsList()
-    ' 15 is And in ExecDyadicOp, but not a Boolean operator.
-    Assert.Throws(Of InvalidOperationException)(Function() host_.Box(True).ExecBooleanOp(15, host_.Box(True)))
+    ' And is an ExecDyadicOp opnum, but not a Boolean operator.
+    Assert.Throws(Of InvalidOperationException)(Function() host_.Box(True).ExecBooleanOp(_OpCode.And, host_.Box(True)))
   End Sub
 
   <Fact>
@@ -81,17 +81,17 @@ Public Class OperatorTests
   <Fact>
   Public Sub ValidateDyadicOp_BindsUserDefinedOperator()
     Dim dt = host_.Resolve("System.DateTime")
-    Dim member = dt.ValidateDyadicOp(6, host_.Resolve("System.TimeSpan"), 0) ' DateTime - TimeSpan
+    Dim member = dt.ValidateDyadicOp(_OpCode.minus, host_.Resolve("System.TimeSpan"), 0) ' DateTime - TimeSpan
     Assert.NotNull(member)
     Dim args = {host_.Box(New DateTime(2024, 3, 1)), host_.Box(TimeSpan.FromDays(1))}
     Dim ex As INetBox = Nothing
-    Dim result = member.InvokeMember(Nothing, 32, args, 0, False, ex)
+    Dim result = member.InvokeMember(Nothing, _VbMember.VbStatic, args, 0, False, ex)
     Assert.Null(ex)
     Assert.Equal(Of Object)(New DateTime(2024, 2, 29), result.GetValueRaw())
 
     ' 2.0 * span: the operands are taken in order, so op_Multiply(Double, TimeSpan) is picked.
-    member = host_.Resolve("System.Double").ValidateDyadicOp(1, host_.Resolve("System.TimeSpan"), 0)
-    result = member.InvokeMember(Nothing, 32, {host_.Box(2.0), host_.Box(TimeSpan.FromHours(36))}, 0, False, ex)
+    member = host_.Resolve("System.Double").ValidateDyadicOp(_OpCode.Times, host_.Resolve("System.TimeSpan"), 0)
+    result = member.InvokeMember(Nothing, _VbMember.VbStatic, {host_.Box(2.0), host_.Box(TimeSpan.FromHours(36))}, 0, False, ex)
     Assert.Null(ex)
     Assert.Equal(Of Object)(TimeSpan.FromDays(3), result.GetValueRaw())
   End Sub

@@ -2,7 +2,7 @@ Imports System.Threading
 Imports System.Threading.Tasks
 
 ''' <summary>
-''' Jobs 4, 5, 7, 15, 16 and 21: start, references, type descriptions, exceptions, tasks and
+''' Start, references, type descriptions, exceptions, tasks and
 ''' cleanup, through NetUtil and a test callback as the host joins them.
 ''' </summary>
 Public Class StartTests
