@@ -22,9 +22,9 @@ namespace MovNextSetupCustomAction1
             string prop_value_exp = string.Format("{0}{1}{2}{3}{4}", "SQLSERVER_PROP", "#", 10, "#", 10);
             RegistryKey localMachine64View = null;
             RegistryKey key = null;
-            string[] valueNames = null;
+            string[] instanceNames = null;
 
-            // A missing key or a value that is not a string array leaves valueNames null, which
+            // A missing key or a value that is not a string array leaves instanceNames null, which
             // leads to the manual-entry message.
             try
             {
@@ -32,23 +32,23 @@ namespace MovNextSetupCustomAction1
                 // reads the native registry.
                 localMachine64View = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64);
                 key = localMachine64View.OpenSubKey(@"SOFTWARE\Microsoft\Microsoft SQL Server");
-                valueNames = (string[])key.GetValue("InstalledInstances");
+                instanceNames = (string[])key.GetValue("InstalledInstances");
             }
             catch (Exception) { }
             finally { key?.Dispose(); localMachine64View?.Dispose(); }
 
             int count = -1;
-            if (valueNames != null && valueNames.Length > 0)
+            if (instanceNames != null && instanceNames.Length > 0)
             {
-                foreach (string valueName in valueNames)
+                foreach (string instanceName in instanceNames)
                 {
                     count++;
                     // The default instance is addressed by the server name alone; named instances
                     // need server\instance.
-                    if (valueName == "MSSQLSERVER")
+                    if (instanceName == "MSSQLSERVER")
                         sql_server = "(local)";
                     else
-                        sql_server = string.Format(@"{0}\{1}", "(local)", valueName);
+                        sql_server = string.Format(@"{0}\{1}", "(local)", instanceName);
 
                     prop_value_exp += "|" + sql_server;
                     // Only the first instance found is preselected in SQLSERVER_PROP.
@@ -102,10 +102,10 @@ namespace MovNextSetupCustomAction1
             {
                 conn.Open();
             }
-            catch (Exception e1)
+            catch (Exception ex)
             {
                 // An unreachable server or a refused login is logged and gives SQL_INFORMATION 0.
-                session.Log(e1.ToString());
+                session.Log(ex.ToString());
                 session["SQL_INFORMATION"] = "0";
                 session.Log("End CheckSqlServerInformation");
                 return ActionResult.Success;
@@ -153,7 +153,7 @@ namespace MovNextSetupCustomAction1
             {
                 conn.Close();
             }
-            catch (Exception e2) { session.Log(e2.ToString()); }
+            catch (Exception ex) { session.Log(ex.ToString()); }
 
             // This is "1" only when the version check passed and HAS_PERMS_BY_NAME granted the
             // permission.

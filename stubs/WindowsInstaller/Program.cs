@@ -32,7 +32,7 @@ namespace WindowsInstaller
         // Request and response: 4 fields of 2 pointers each, a VARTYPE at +0 and the data at +IntPtr.Size.
         static readonly int fieldSize = 2 * IntPtr.Size;
         // DTF never frees the response buffer: one is kept and reused.
-        static readonly IntPtr response = Marshal.AllocHGlobal(4 * 2 * IntPtr.Size);
+        static readonly IntPtr response = Marshal.AllocHGlobal(4 * fieldSize);
         static IntPtr responseText;
         static Delegate remoteInvoke;
 
