@@ -24,18 +24,18 @@ dotnet_tests() {
 }
 
 # 001 runs under Mono: its own script builds it and prints "001: N passed, N failed".
-out=$(bash 001_MovNextSetupCustomAction1/test.sh 2>&1) || rc=1
+out=$(bash MovNextSetupCustomAction1/test.sh 2>&1) || rc=1
 echo "$out" | grep -E "error|Pass |Fail |^001:"
 line=$(echo "$out" | grep -E "^001: [0-9]+ passed, [0-9]+ failed" | tail -1)
 [ -n "$line" ] || rc=1
 passed=$((passed + $(echo "$line" | sed -E 's/^001: ([0-9]+) passed.*/\1/;t;s/.*/0/')))
 failed=$((failed + $(echo "$line" | sed -E 's/.* ([0-9]+) failed/\1/;t;s/.*/0/')))
 
-dotnet build 003_MjpegProcessor/example -v q -nologo >/dev/null || rc=1
-dotnet_tests 003_MjpegProcessor/tests
+dotnet build MjpegProcessor/example -v q -nologo >/dev/null || rc=1
+dotnet_tests MjpegProcessor/tests
 
-dotnet build 004_FendaLinBasic/example -v q -nologo >/dev/null || rc=1
-dotnet_tests 004_FendaLinBasic/tests
+dotnet build FendaLinBasic/example -v q -nologo >/dev/null || rc=1
+dotnet_tests FendaLinBasic/tests
 
 echo "$passed passed, $failed failed"
 [ $rc = 0 ] && [ $failed = 0 ]
