@@ -46,8 +46,7 @@ Public Class NetDllName
         entrypoint_ = EntryPoint
         debug_ = debug
         codeid_ = codeid
-        Dim hashsuffix As String = ""
-        hashsuffix = "60"
+        Dim hashsuffix As String = "60"
         ' Only the project path is separated by a line break. The rest are joined directly, so any
         ' change to an input, its text form or the "60" suffix gives a new name, and earlier
         ' compiled libraries no longer match.
